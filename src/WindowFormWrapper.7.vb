@@ -13,12 +13,6 @@ Imports InTheHand.Data.Adoce.Oledb
 Partial Public NotInheritable Class WindowFormWrapper
 
     ''' <summary>
-    ''' For Each with a ControlWrapper variable casts every item. Anything else stored in this
-    ''' Collection throws InvalidCastException.
-    ''' </summary>
-    Private m_colControls As Collection
-
-    ''' <summary>
     ''' Builds RefreshForm, which blanks every bound field and unlocks user-entered keys for a
     ''' new entry.
     ''' </summary>
