@@ -99,6 +99,7 @@ Public Class SQLClientTableWrapper
         ' Class method getrecords()
         '*******************************
         class_definition.Members.Add(method_getrecords())
+        class_definition.Members.Add(method_getrecord(columns))
 
         memberNamespace.Types.Add(class_definition)
         GenerateFile(memberNamespace)

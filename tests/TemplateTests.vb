@@ -38,6 +38,7 @@ Public Class TemplateTests
         Assert.Contains("string sSql = ""DELETE FROM [Products] WHERE [ProductID] = @ProductID"";", data)
         Assert.Contains("LEFT OUTER JOIN [categories] ON [Products].[CategoryID] = [categories].[categoryid]", data)
         Assert.Contains("public virtual System.Data.DataSet GetRecords(bool usejoinquery, string criteria)", data)
+        Assert.Contains("public virtual System.Data.DataSet GetRecord(int ProductID)", data)
 
         Dim form As String = Read(path, "ProductsForm.cs")
         Assert.Contains("ds = obj_ProductsData.GetRecords(true, """");", form)
