@@ -214,12 +214,12 @@ Public NotInheritable Class TdsServer
     End Function
 
     ''' <summary>
-    ''' An NVARCHAR or NCHAR parameter: its TYPE_INFO, then its value, length-prefixed or, for
+    ''' An NVARCHAR parameter: its TYPE_INFO, then its value, length-prefixed or, for
     ''' nvarchar(max), in length-prefixed chunks.
     ''' </summary>
     Private Function ReadNVarChar(ByVal reader As BinaryReader) As Object
         Dim type As Byte = reader.ReadByte()
-        If type <> &HE7 AndAlso type <> &HEF Then
+        If type <> &HE7 Then
             Throw New NotSupportedException("Parameter type 0x" & type.ToString("X2") & " is not taken by this stand-in.")
         End If
         Dim maxLength As UShort = reader.ReadUInt16()
