@@ -106,8 +106,11 @@ Public Class OleDbClientTableWrapper
                 strPath = Me.CommonProperty.Path + "\" + Me.CommonProperty.DALClassName + "." + obj_Provider.FileExtension
             End If
             Dim obj_Writer As New IndentedTextWriter(New System.IO.StreamWriter(strPath, False), "    ")
-            obj_ICodeGenerator.GenerateCodeFromNamespace(obj_Namespaces, obj_Writer, New CodeGeneratorOptions())
-            obj_Writer.Close()
+            Try
+                obj_ICodeGenerator.GenerateCodeFromNamespace(obj_Namespaces, obj_Writer, New CodeGeneratorOptions())
+            Finally
+                obj_Writer.Close()
+            End Try
         Else
             Dim obj_Provider As New CSharpCodeProvider()
             obj_ICodeGenerator = obj_Provider.CreateGenerator()
@@ -117,8 +120,11 @@ Public Class OleDbClientTableWrapper
                 strPath = Me.CommonProperty.Path + "\" + Me.CommonProperty.DALClassName + "." + obj_Provider.FileExtension
             End If
             Dim obj_Writer As New IndentedTextWriter(New System.IO.StreamWriter(strPath, False), "    ")
-            obj_ICodeGenerator.GenerateCodeFromNamespace(obj_Namespaces, obj_Writer, New CodeGeneratorOptions())
-            obj_Writer.Close()
+            Try
+                obj_ICodeGenerator.GenerateCodeFromNamespace(obj_Namespaces, obj_Writer, New CodeGeneratorOptions())
+            Finally
+                obj_Writer.Close()
+            End Try
         End If
     End Sub
     Public Shared Function FieldVariable(ByVal fldName As String, ByVal type As System.Type, ByVal accessLevel As System.CodeDom.MemberAttributes) As System.CodeDom.CodeMemberField
@@ -186,11 +192,11 @@ Public Class OleDbClientTableWrapper
                 End With
                 .Add(objCodeCondition)
 
-                'CodeSnipet => if (criteria != "")
+                'CodeSnipet => if (string.IsNullOrEmpty(criteria) == false)
                 objCodeCondition = New CodeDom.CodeConditionStatement
                 With objCodeCondition
                     'Build Condition
-                    .Condition = New System.CodeDom.CodeBinaryOperatorExpression(New System.CodeDom.CodeVariableReferenceExpression("criteria"), CodeBinaryOperatorType.IdentityInequality, New CodeDom.CodePrimitiveExpression(String.Empty))
+                    .Condition = New System.CodeDom.CodeBinaryOperatorExpression(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeTypeReferenceExpression(GetType(String)), "IsNullOrEmpty", New System.CodeDom.CodeVariableReferenceExpression("criteria")), CodeBinaryOperatorType.ValueEquality, New CodeDom.CodePrimitiveExpression(False))
 
                     'Add True Statments
                     .TrueStatements.Add(New System.CodeDom.CodeAssignStatement(New System.CodeDom.CodeVariableReferenceExpression("sSql"), _
@@ -260,11 +266,9 @@ Public Class OleDbClientTableWrapper
                 'CodeSnipet => obj_command.Connection.Open();
                 .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
 
-                'CodeSnipet => obj_command.ExecuteNonQuery();
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-
-                'CodeSnipet => obj_command.Connection.Close();
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                'CodeSnipet => try { obj_command.ExecuteNonQuery(); } finally { obj_command.Connection.Close(); }
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 'CodeSnipet => return true;
                 .Add(New CodeDom.CodeMethodReturnStatement(New CodeDom.CodePrimitiveExpression(True)))
@@ -299,7 +303,7 @@ Public Class OleDbClientTableWrapper
                         If (Me.CommonProperty.HiddenColumnNames Is Nothing OrElse (Not (Me.CommonProperty.HiddenColumnNames Is Nothing) And Array.IndexOf(Me.CommonProperty.HiddenColumnNames, obj_ColumnInfo.COLUMN_NAME) = -1)) Then
                             ' CodeSnipet => obj_param = new OleDbParameter("@" + columnname, OleDb.OleDbType.XXXX);
                             .Add(New System.CodeDom.CodeAssignStatement(New System.CodeDom.CodeVariableReferenceExpression("obj_param"), New CodeDom.CodeObjectCreateExpression(GetType(OleDb.OleDbParameter), New CodeDom.CodePrimitiveExpression("@" + obj_ColumnInfo.COLUMN_NAME), New CodeDom.CodeVariableReferenceExpression("OleDbType." + [Enum].GetName(GetType(OleDb.OleDbType), obj_ColumnInfo.OleDbType)))))
-                            If obj_ColumnInfo.IS_NULLABLE AndAlso obj_ColumnInfo.CLRType IsNot GetType(Boolean) Then
+                            If obj_ColumnInfo.IS_NULLABLE AndAlso obj_ColumnInfo.CLRType IsNot GetType(Guid) AndAlso obj_ColumnInfo.CLRType IsNot GetType(Boolean) Then
                                 ' if (columnName==String.Empty)
                                 obj_ifStyle = New CodeConditionStatement()
                                 With obj_ifStyle
@@ -346,10 +350,9 @@ Public Class OleDbClientTableWrapper
 
                 'CodeSnipet => obj_command.Connection.Open(); 
                 .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                'CodeSnipet => obj_command.ExecuteNonQuery(); 
-                .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                'CodeSnipet => obj_command.Connection.Close(); 
-                .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                'CodeSnipet => try { obj_command.ExecuteNonQuery(); } finally { obj_command.Connection.Close(); }
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
                 'CodeSnipet => return true;
                 .Add(New CodeDom.CodeMethodReturnStatement(New CodeDom.CodePrimitiveExpression(True)))
             End With
@@ -388,7 +391,7 @@ Public Class OleDbClientTableWrapper
                             'CodeSnipet=>}else{
                             'CodeSnipet=>obj_param.value= columnName;
                             'CodeSnipet=>}
-                            If obj_ColumnInfo.IS_NULLABLE AndAlso obj_ColumnInfo.CLRType IsNot GetType(Boolean) Then
+                            If obj_ColumnInfo.IS_NULLABLE AndAlso obj_ColumnInfo.CLRType IsNot GetType(Guid) AndAlso obj_ColumnInfo.CLRType IsNot GetType(Boolean) Then
                                 ' if (columnName==String.Empty)
                                 obj_ifStyle = New CodeConditionStatement()
                                 With obj_ifStyle
@@ -421,8 +424,8 @@ Public Class OleDbClientTableWrapper
                 Next
 
                 .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New System.CodeDom.CodeMethodInvokeExpression(New System.CodeDom.CodeMethodReferenceExpression(New System.CodeDom.CodePropertyReferenceExpression(New System.CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
                 .Add(New CodeDom.CodeMethodReturnStatement(New CodeDom.CodePrimitiveExpression(True)))
             End With
         End With

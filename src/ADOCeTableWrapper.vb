@@ -106,8 +106,11 @@ Public NotInheritable Class ADOCeTableWrapper
                 guaCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & codeProv.FileExtension
             End If
             Dim guaFile As IndentedTextWriter = New IndentedTextWriter((New StreamWriter(guaCodeFile, False)), "    ")
-            transform.GenerateCodeFromNamespace(obj_Namespaces, guaFile, New CodeGeneratorOptions)
-            guaFile.Close()
+            Try
+                transform.GenerateCodeFromNamespace(obj_Namespaces, guaFile, New CodeGeneratorOptions)
+            Finally
+                guaFile.Close()
+            End Try
         Else
             Dim codeProv As Microsoft.CSharp.CSharpCodeProvider = New Microsoft.CSharp.CSharpCodeProvider()
             transform = codeProv.CreateGenerator()
@@ -117,8 +120,11 @@ Public NotInheritable Class ADOCeTableWrapper
                 guaCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & codeProv.FileExtension
             End If
             Dim guaFile As IndentedTextWriter = New IndentedTextWriter((New StreamWriter(guaCodeFile, False)), "    ")
-            transform.GenerateCodeFromNamespace(obj_Namespaces, guaFile, New CodeGeneratorOptions)
-            guaFile.Close()
+            Try
+                transform.GenerateCodeFromNamespace(obj_Namespaces, guaFile, New CodeGeneratorOptions)
+            Finally
+                guaFile.Close()
+            End Try
         End If
     End Sub
 
@@ -208,9 +214,10 @@ Public NotInheritable Class ADOCeTableWrapper
 
                 Dim objconditioncolumn As New CodeConditionStatement
                 objconditioncolumn.Condition = New CodeBinaryOperatorExpression( _
-                                        New CodeVariableReferenceExpression("criteria"), _
-                                        CodeBinaryOperatorType.IdentityInequality, _
-                                        New CodePrimitiveExpression(String.Empty))
+                                        New CodeMethodInvokeExpression(New CodeTypeReferenceExpression(GetType(String)), _
+                                        "IsNullOrEmpty", New CodeVariableReferenceExpression("criteria")), _
+                                        CodeBinaryOperatorType.ValueEquality, _
+                                        New CodePrimitiveExpression(False))
                 objconditioncolumn.TrueStatements.Add( _
                     New CodeAssignStatement( _
                         New CodeVariableReferenceExpression("sSql"), _
@@ -344,14 +351,13 @@ Public NotInheritable Class ADOCeTableWrapper
                 New CodePropertyReferenceExpression( _
                 New CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
 
-                .Add(New CodeMethodInvokeExpression( _
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                 New CodeMethodReferenceExpression( _
-                New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-
-                .Add(New CodeMethodInvokeExpression( _
+                New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                 New CodeMethodReferenceExpression( _
                 New CodePropertyReferenceExpression( _
-                New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 .Add(New CodeMethodReturnStatement( _
                 New CodePrimitiveExpression(True)))
@@ -493,14 +499,13 @@ Public NotInheritable Class ADOCeTableWrapper
                 New CodePropertyReferenceExpression( _
                 New CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
 
-                .Add(New CodeMethodInvokeExpression( _
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                 New CodeMethodReferenceExpression( _
-                New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-
-                .Add(New CodeMethodInvokeExpression( _
+                New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                 New CodeMethodReferenceExpression( _
                 New CodePropertyReferenceExpression( _
-                New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 .Add(New CodeMethodReturnStatement( _
                 New CodePrimitiveExpression(True)))
@@ -556,7 +561,7 @@ Public NotInheritable Class ADOCeTableWrapper
                         System.Enum.GetName(GetType(AdoceType), _
                         ConvertUtil.ToADOCeType(objColumn.OleDbType))) _
                         })))
-                        If objColumn.IS_NULLABLE AndAlso Not objColumn.CLRType Is GetType(Boolean) Then
+                        If objColumn.IS_NULLABLE AndAlso Not objColumn.CLRType Is GetType(Guid) AndAlso Not objColumn.CLRType Is GetType(Boolean) Then
                             obj_ConditionStatement = New CodeConditionStatement()
                             With obj_ConditionStatement
                                 If objColumn.CLRType Is GetType(Byte()) Then
@@ -612,14 +617,13 @@ Public NotInheritable Class ADOCeTableWrapper
                 New CodePropertyReferenceExpression( _
                 New CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
 
-                .Add(New CodeMethodInvokeExpression( _
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                 New CodeMethodReferenceExpression( _
-                New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-
-                .Add(New CodeMethodInvokeExpression( _
+                New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                 New CodeMethodReferenceExpression( _
                 New CodePropertyReferenceExpression( _
-                New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 .Add(New CodeMethodReturnStatement( _
                 New CodePrimitiveExpression(True)))

@@ -155,9 +155,9 @@ Public NotInheritable Class COleDbClient
     Private Function GetOleDbType(ByVal datatype As Integer) As OleDbType
         Select Case datatype
             Case 2
-                Return OleDbType.Integer ' //3 'DBTYPE_I4
+                Return OleDbType.SmallInt ' //2 'DBTYPE_I2
             Case 3
-                Return OleDbType.BigInt '//20 'DBTYPE_I8
+                Return OleDbType.Integer ' //3 'DBTYPE_I4
             Case 4
                 Return OleDbType.Single '//4 'DBTYPE_R4
             Case 5
@@ -173,7 +173,7 @@ Public NotInheritable Class COleDbClient
             Case 130
                 Return OleDbType.VarChar '//200 'DBTYPE_STR
             Case 128
-                Return OleDbType.Variant  '//12 'DBTYPE_VARIANT
+                Return OleDbType.Binary  '//128 'DBTYPE_BYTES
             Case 11
                 Return OleDbType.Boolean '  //11 'DBTYPE_BOOL
         End Select
@@ -204,6 +204,7 @@ Public NotInheritable Class COleDbClient
             End If
 
         Next
+        con.Close()
 
     End Function
 

@@ -50,11 +50,14 @@ Public NotInheritable Class CodeDomUtil
         ' False overwrites an existing file. Generated code is indented with four spaces.
         textwriter = New IndentedTextWriter(New StreamWriter(outputFileName, False), "    ")
 
-        codegen.GenerateCodeFromCompileUnit(compileunit, textwriter, New CodeGeneratorOptions)
+        Try
+            codegen.GenerateCodeFromCompileUnit(compileunit, textwriter, New CodeGeneratorOptions)
 
-        ' Flush before Close so buffered text reaches the file.
-        textwriter.Flush()
-        textwriter.Close()
+            ' Flush before Close so buffered text reaches the file.
+            textwriter.Flush()
+        Finally
+            textwriter.Close()
+        End Try
         textwriter = Nothing
 
 

@@ -43,7 +43,7 @@ Public NotInheritable Class ColumnInfo
         m_bIsIdentity = False
         m_szColumnName = Nothing
         m_nDataType = 0
-        m_szTableName = 0
+        m_szTableName = Nothing
         m_nMaxLength = 0
         nNumericPrecision = 0
         nNumericScale = 0

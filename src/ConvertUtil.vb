@@ -97,7 +97,7 @@ Public Class ConvertUtil
             Case OleDbType.IUnknown, OleDbType.PropVariant
                 oCLRType = GetType(System.Object)
             Case OleDbType.Variant
-                oCLRType = GetType(Byte())
+                oCLRType = GetType(System.Object)
             Case OleDbType.Single
                 oCLRType = GetType(Single)
             Case OleDbType.SmallInt
@@ -245,7 +245,7 @@ Public Class ConvertUtil
                 fldtype = AdoceType.Integer
             Case OleDbType.Variant, OleDbType.IUnknown, OleDbType.PropVariant
             Case OleDbType.Single
-                fldtype = AdoceType.SmallInt
+                fldtype = AdoceType.Double
             Case OleDbType.SmallInt
                 fldtype = AdoceType.SmallInt
             Case OleDbType.TinyInt

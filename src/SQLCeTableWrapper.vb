@@ -93,9 +93,12 @@ Public NotInheritable Class SQLCeTableWrapper
             Dim tw As IndentedTextWriter
             tw = New IndentedTextWriter(New StreamWriter(strFileName, False), "    ")
             ' Generate code from our namespace
-            generator.GenerateCodeFromNamespace(obj_Namespaces, tw, New CodeGeneratorOptions())
-            'Flush and close
-            tw.Close()
+            Try
+                generator.GenerateCodeFromNamespace(obj_Namespaces, tw, New CodeGeneratorOptions())
+            Finally
+                'Flush and close
+                tw.Close()
+            End Try
         Else
             ' // Create a provider for C#
             Dim cCodeProvider As Microsoft.CSharp.CSharpCodeProvider = New Microsoft.CSharp.CSharpCodeProvider()
@@ -110,9 +113,12 @@ Public NotInheritable Class SQLCeTableWrapper
             Dim tw As IndentedTextWriter
             tw = New IndentedTextWriter(New StreamWriter(strFileName, False), "    ")
             ' Generate code from our namespace
-            generator.GenerateCodeFromNamespace(obj_Namespaces, tw, New CodeGeneratorOptions())
-            ' Flush and close
-            tw.Close()
+            Try
+                generator.GenerateCodeFromNamespace(obj_Namespaces, tw, New CodeGeneratorOptions())
+            Finally
+                ' Flush and close
+                tw.Close()
+            End Try
         End If
     End Sub
     Public Shared Function FieldVariable(ByVal fldName As String, ByVal type As System.Type, ByVal accessLevel As MemberAttributes) As CodeMemberField
@@ -178,7 +184,7 @@ Public NotInheritable Class SQLCeTableWrapper
                 cstIf.FalseStatements.Add(New CodeAssignStatement(New CodeVariableReferenceExpression("sSql"), New CodePrimitiveExpression(DBWrapper.GetSQLQuery(DBWrapper.PROVIDER_TYPE.PROVIDER_SQLCLIENT, Me.CommonProperty.ConnectionString, DBWrapper.EnumSQLString.SelectQuery, Me.CommonProperty.TableName, Nothing, False, True))))
                 .Add(cstIf)
                 cstIf = New CodeConditionStatement
-                cstIf.Condition = New CodeBinaryOperatorExpression(New CodeVariableReferenceExpression("criteria"), CodeBinaryOperatorType.IdentityInequality, New CodePrimitiveExpression(String.Empty))
+                cstIf.Condition = New CodeBinaryOperatorExpression(New CodeMethodInvokeExpression(New CodeTypeReferenceExpression(GetType(String)), "IsNullOrEmpty", New CodeVariableReferenceExpression("criteria")), CodeBinaryOperatorType.ValueEquality, New CodePrimitiveExpression(False))
                 cstIf.TrueStatements.Add(New CodeAssignStatement(New CodeVariableReferenceExpression("sSql"), New CodeBinaryOperatorExpression(New CodeVariableReferenceExpression("sSql"), CodeBinaryOperatorType.Add, New CodeBinaryOperatorExpression(New CodePrimitiveExpression(" where "), CodeBinaryOperatorType.Add, New CodeVariableReferenceExpression("criteria")))))
                 .Add(cstIf)
                 .Add(New CodeVariableDeclarationStatement("System.Data.SqlServerCe.SqlCeDataAdapter", "obj_DataAdaptrer"))
@@ -227,8 +233,8 @@ Public NotInheritable Class SQLCeTableWrapper
                     End If
                 Next
                 .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
                 .Add(New CodeMethodReturnStatement(New CodePrimitiveExpression(True)))
             End With
         End With
@@ -318,8 +324,8 @@ Public NotInheritable Class SQLCeTableWrapper
                     End If
                 Next
                 .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
                 .Add(New CodeMethodReturnStatement(New CodePrimitiveExpression(True)))
             End With
         End With
@@ -373,8 +379,8 @@ Public NotInheritable Class SQLCeTableWrapper
                     End If
                 Next
                 .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
                 .Add(New CodeMethodReturnStatement(New CodePrimitiveExpression(True)))
             End With
         End With

@@ -117,8 +117,11 @@ Public Class SQLClientTableWrapper
                 path = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & provider.FileExtension
             End If
             Dim writer As New IndentedTextWriter(New StreamWriter(path, False), "    ")
-            generator.GenerateCodeFromNamespace(obj_Namespaces, writer, New CodeGeneratorOptions)
-            writer.Close()
+            Try
+                generator.GenerateCodeFromNamespace(obj_Namespaces, writer, New CodeGeneratorOptions)
+            Finally
+                writer.Close()
+            End Try
         Else
             Dim csharpProvider As CSharpCodeProvider = New CSharpCodeProvider()
             generator = csharpProvider.CreateGenerator
@@ -129,8 +132,11 @@ Public Class SQLClientTableWrapper
             End If
 
             Dim writer As New IndentedTextWriter(New StreamWriter(path, False), "    ")
-            generator.GenerateCodeFromNamespace(obj_Namespaces, writer, New CodeGeneratorOptions)
-            writer.Close()
+            Try
+                generator.GenerateCodeFromNamespace(obj_Namespaces, writer, New CodeGeneratorOptions)
+            Finally
+                writer.Close()
+            End Try
         End If
     End Sub
 
@@ -207,10 +213,10 @@ Public Class SQLClientTableWrapper
                 End With
                 .Add(condition)
                 'Search criteria
-                'append criteria as a where clause to sSql if criteria<>""
+                'append criteria as a where clause to sSql if criteria is neither null nor empty
                 condition = New CodeDom.CodeConditionStatement
                 With condition
-                    .Condition = New CodeDom.CodeBinaryOperatorExpression(New CodeDom.CodeVariableReferenceExpression("criteria"), CodeDom.CodeBinaryOperatorType.IdentityInequality, New CodeDom.CodePrimitiveExpression(String.Empty))
+                    .Condition = New CodeDom.CodeBinaryOperatorExpression(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeTypeReferenceExpression(GetType(String)), "IsNullOrEmpty", New CodeDom.CodeVariableReferenceExpression("criteria")), CodeDom.CodeBinaryOperatorType.ValueEquality, New CodeDom.CodePrimitiveExpression(False))
 
                     .TrueStatements.Add(New CodeDom.CodeAssignStatement(New CodeDom.CodeVariableReferenceExpression("sSql"), New CodeDom.CodeBinaryOperatorExpression(New CodeDom.CodeVariableReferenceExpression("sSql") _
                                                                                                                                                          , CodeDom.CodeBinaryOperatorType.Add _
@@ -272,8 +278,8 @@ Public Class SQLClientTableWrapper
 
 
                 .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 .Add(New CodeDom.CodeMethodReturnStatement(New CodeDom.CodePrimitiveExpression(True)))
             End With
@@ -337,8 +343,8 @@ Public Class SQLClientTableWrapper
 
 
                 .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 .Add(New CodeDom.CodeMethodReturnStatement(New CodeDom.CodePrimitiveExpression(True)))
             End With
@@ -402,8 +408,8 @@ Public Class SQLClientTableWrapper
 
 
                 .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Open")))
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))
-                .Add(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))
+                .Add(New CodeTryCatchFinallyStatement(New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "ExecuteNonQuery")))}, New CodeCatchClause() {}, _
+                    New CodeStatement() {New CodeExpressionStatement(New CodeDom.CodeMethodInvokeExpression(New CodeDom.CodeMethodReferenceExpression(New CodeDom.CodePropertyReferenceExpression(New CodeDom.CodeTypeReferenceExpression("obj_command"), "Connection"), "Close")))}))
 
                 .Add(New CodeDom.CodeMethodReturnStatement(New CodeDom.CodePrimitiveExpression(True)))
             End With

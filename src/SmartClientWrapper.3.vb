@@ -31,9 +31,11 @@ Partial Public NotInheritable Class SmartClientWrapper
 
 #End Region
 
-        ' FocusedItem is Nothing when no row has focus, so all field copying below is guarded by
-        ' the check on it.
+        ' FocusedItem is Nothing when no row has focus; the method then returns at once, so
+        ' neither the fields nor the buttons change.
         PopulateFormDef.Statements.Add(New CodeVariableDeclarationStatement(GetType(System.Windows.Forms.ListViewItem), "obj_ListViewItem", New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("lvwData"), "FocusedItem")))
+        PopulateFormDef.Statements.Add(New CodeConditionStatement(New CodeBinaryOperatorExpression(New CodeVariableReferenceExpression("obj_ListViewItem"), _
+                CodeBinaryOperatorType.IdentityEquality, New CodePrimitiveExpression(Nothing)), New CodeMethodReturnStatement()))
 
         ' if obj_ListViewItem is set
         Dim IfObjListViewItemSet As New CodeConditionStatement
@@ -137,8 +139,7 @@ Partial Public NotInheritable Class SmartClientWrapper
         ' Turn off insert, turn on update, delete and cancel
         PopulateFormDef.Statements.Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("btnInsert"), "Enabled"), _
                                             New CodePrimitiveExpression(False)))
-        ' These button states are set outside the row check, so they apply even when no row is
-        ' focused.
+        ' These button states are reached only when a row is focused.
         PopulateFormDef.Statements.Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("btnUpdate"), "Enabled"), _
                                             New CodePrimitiveExpression(True)))
         PopulateFormDef.Statements.Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("btnDelete"), "Enabled"), _

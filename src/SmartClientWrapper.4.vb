@@ -90,8 +90,11 @@ Partial Public NotInheritable Class SmartClientWrapper
       .Name = "PopulateForm"
       .Parameters.Add(New CodeParameterDeclarationExpression(GetType(Object), "sender"))
       .Parameters.Add(New CodeParameterDeclarationExpression(GetType(EventArgs), "e"))
-      ' FocusedItem is Nothing when no list item has focus.
+      ' FocusedItem is Nothing when no list item has focus; the method then returns before the
+      ' key criteria read it.
       .Statements.Add(New CodeVariableDeclarationStatement(GetType(ListViewItem), "obj_ListViewItem", New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("lvwData"), "FocusedItem")))
+      .Statements.Add(New CodeConditionStatement(New CodeBinaryOperatorExpression(New CodeVariableReferenceExpression("obj_ListViewItem"), _
+        CodeBinaryOperatorType.IdentityEquality, New CodePrimitiveExpression(Nothing)), New CodeMethodReturnStatement()))
       .Statements.Add(New CodeVariableDeclarationStatement(GetType(String), "_criteria", New CodePrimitiveExpression("")))
 
       ' If no field is a primary key, _criteria stays "" in the generated code.
@@ -109,11 +112,12 @@ Partial Public NotInheritable Class SmartClientWrapper
                   New CodeBinaryOperatorExpression(New CodeVariableReferenceExpression("_criteria"), CodeBinaryOperatorType.Add, New CodePrimitiveExpression(strAddition & ctl.DBField.COLUMN_NAME & "='")), _
                   CodeBinaryOperatorType.Add, _
                   New CodeBinaryOperatorExpression( _
+                    New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                     New CodePropertyReferenceExpression( _
                       New CodeArrayIndexerExpression( _
                         New CodePropertyReferenceExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("lvwData"), "FocusedItem"), "SubItems"), _
                         New CodePrimitiveExpression(ctl.DBField.ORDINAL_POSITION - 1)), _
-                      "Text"), _
+                      "Text"), "Replace"), New CodePrimitiveExpression("'"), New CodePrimitiveExpression("''")), _
                     CodeBinaryOperatorType.Add, _
                     New CodePrimitiveExpression("'")))))
             ' The first key column gets no leading " and "; every later one does.
@@ -125,7 +129,8 @@ Partial Public NotInheritable Class SmartClientWrapper
       Next
 
       ' Builds dr from the first row that the key criteria match in the first table of _ds. For
-      ' example, key columns ID and CODE with list text "5" and "A" give ID='5' and CODE='A'.
+      ' example, key columns ID and CODE with list text "5" and "O'B" give ID='5' and
+      ' CODE='O''B': single quotes in a value are doubled.
       .Statements.Add( _
         New CodeVariableDeclarationStatement( _
            GetType(DataRow), "dr", _

@@ -173,12 +173,13 @@ Partial Public NotInheritable Class SmartClientWrapper
 
                 If oCtrl.Control.GetType Is GetType(PictureBox) Then
 
-                    ' The browse button is 5 pixels wide and matches the picture box's height.
+                    ' The browse button is 20 pixels wide, room for its caption, and matches the
+                    ' picture box's height.
                     .Add(New CodeAssignStatement( _
                        New CodePropertyReferenceExpression( _
                           New CodeVariableReferenceExpression("btn" & oCtrl.DBField.COLUMN_NAME), "Size"), _
                           New CodeObjectCreateExpression(GetType(System.Drawing.Size), _
-                          New CodePrimitiveExpression(5), _
+                          New CodePrimitiveExpression(20), _
                           New CodePrimitiveExpression(oCtrl.Control.Height))))
 
 

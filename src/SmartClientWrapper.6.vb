@@ -50,6 +50,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                 .Add(New CodeVariableDeclarationStatement _
                      (CommonProperty.DALClassName, str_var_obj, New CodeObjectCreateExpression(New CodeTypeReference(CommonProperty.DALClassName))))
 
+                obj_try = New CodeTryCatchFinallyStatement
                 ' Every item must be a ControlWrapper, or the loop throws while generating.
                 ' Controls with no DBField, an empty COLUMN_NAME or an identity column get no
                 ' assignment.
@@ -63,20 +64,24 @@ Partial Public NotInheritable Class SmartClientWrapper
                         ' The type test is exact, so a control derived from PictureBox, CheckBox,
                         ' ComboBox or TextBox matches no branch and gets no assignment.
                         If obj_control.Control.GetType Is GetType(PictureBox) Then
-                            'if the controls is a picture box
-                            .Add(New CodeVariableDeclarationStatement _
+                            'if the controls is a picture box that holds an image; its stream is
+                            'local to this If block
+                            obj_condition = New CodeConditionStatement(New CodeBinaryOperatorExpression _
+                                (New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(obj_control.Control.Name), "Image"), CodeBinaryOperatorType.IdentityInequality, New CodePrimitiveExpression(Nothing)))
+                            .Add(obj_condition)
+                            obj_condition.TrueStatements.Add(New CodeVariableDeclarationStatement _
                                  (GetType(System.IO.MemoryStream), "ms", New CodeObjectCreateExpression _
                                   (GetType(System.IO.MemoryStream))))
                             ' The image is saved in its own RawFormat, so the stored bytes keep
                             ' the original encoding.
-                            .Add(New CodeMethodInvokeExpression _
+                            obj_condition.TrueStatements.Add(New CodeMethodInvokeExpression _
                                  (New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(obj_control.Control.Name), "Image"), "Save"), _
                                   New CodeVariableReferenceExpression("ms"), New CodePropertyReferenceExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(obj_control.Control.Name), "Image"), "RawFormat")))
-                            ' The buffer is read before Close, which runs next.
-                            .Add(New CodeAssignStatement _
+                            ' The bytes written are read before Close, which runs next.
+                            obj_condition.TrueStatements.Add(New CodeAssignStatement _
                                  (obj_propertyReference, New CodeMethodInvokeExpression _
-                                  (New CodeMethodReferenceExpression(New CodeVariableReferenceExpression("ms"), "GetBuffer"))))
-                            .Add(New CodeMethodInvokeExpression _
+                                  (New CodeMethodReferenceExpression(New CodeVariableReferenceExpression("ms"), "ToArray"))))
+                            obj_condition.TrueStatements.Add(New CodeMethodInvokeExpression _
                                  (New CodeMethodReferenceExpression(New CodeVariableReferenceExpression("ms"), "Close")))
                         ElseIf obj_control.Control.GetType Is GetType(CheckBox) Then
                             'if the controls is a check box
@@ -135,11 +140,10 @@ Partial Public NotInheritable Class SmartClientWrapper
                                             New CodeDom.CodePropertyReferenceExpression(New CodeVariableReferenceExpression(obj_control.Control.Name), "Text"))))
                                     End With
                                     .Add(obj_condition)
-                                ' Every other type parses Text. These conversions run before the
-                                ' try block, so a Parse exception here is not shown by its message
-                                ' boxes.
+                                ' Every other type parses Text inside the try block, so a Parse
+                                ' exception here is shown by its message boxes.
                                 Case Else
-                                    .Add(New CodeAssignStatement(obj_propertyReference, New CodeMethodInvokeExpression( _
+                                    obj_try.TryStatements.Add(New CodeAssignStatement(obj_propertyReference, New CodeMethodInvokeExpression( _
                                         New CodeMethodReferenceExpression(New CodeDom.CodeTypeReferenceExpression(obj_control.DBField.CLRType), "Parse"), _
                                         New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(obj_control.Control.Name), "Text"))))
                             End Select
@@ -149,7 +153,6 @@ Partial Public NotInheritable Class SmartClientWrapper
 
                 ' Steps run in order; if Insert throws, the list, button states and RefreshForm
                 ' are left as they were.
-                obj_try = New CodeTryCatchFinallyStatement
                 With obj_try.TryStatements
                     .Add(New CodeMethodInvokeExpression _
                          (New CodeMethodReferenceExpression(New CodeVariableReferenceExpression(str_var_obj), "Insert")))

@@ -73,6 +73,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                                            New CodeTypeReference(Me.CommonProperty.DALClassName))))
 
                 Dim prop As CodePropertyReferenceExpression
+                Dim tc As New CodeTryCatchFinallyStatement
                 ' Each item must be a ControlWrapper, or the loop throws InvalidCastException
                 ' while generating. Collection order sets the order of the emitted assignments.
                 For Each ctrl As ControlWrapper In m_colControls
@@ -84,22 +85,26 @@ Partial Public NotInheritable Class SmartClientWrapper
                     ' Exact type match: a control whose type derives from PictureBox, CheckBox,
                     ' ComboBox or TextBox matches no branch, and no assignment is emitted for it.
                     If ctrl.Control.GetType Is GetType(PictureBox) Then
-                        ' The image is saved in its own RawFormat into a memory stream, and the
-                        ' stream's buffer is assigned to the column property as the stored bytes.
-                        .Add(New CodeVariableDeclarationStatement(GetType(System.IO.MemoryStream), "ms", _
+                        ' When the picture box holds an image, it is saved in its own RawFormat
+                        ' into a memory stream local to that If block, and the bytes written are
+                        ' assigned to the column property as the stored bytes.
+                        bloc = New CodeConditionStatement(New CodeBinaryOperatorExpression(New CodePropertyReferenceExpression( _
+                                        New CodeVariableReferenceExpression(ctrl.Control.Name), "Image"), CodeBinaryOperatorType.IdentityInequality, New CodePrimitiveExpression(Nothing)))
+                        .Add(bloc)
+                        bloc.TrueStatements.Add(New CodeVariableDeclarationStatement(GetType(System.IO.MemoryStream), "ms", _
                                                                   New CodeObjectCreateExpression(GetType(System.IO.MemoryStream))))
-                        .Add(New CodeMethodInvokeExpression( _
+                        bloc.TrueStatements.Add(New CodeMethodInvokeExpression( _
                                 New CodeMethodReferenceExpression( _
                                     New CodePropertyReferenceExpression( _
                                         New CodeVariableReferenceExpression(ctrl.Control.Name), "Image"), "Save"), _
                                 New CodeVariableReferenceExpression("ms"), _
                                 New CodePropertyReferenceExpression(New CodePropertyReferenceExpression( _
                                         New CodeVariableReferenceExpression(ctrl.Control.Name), "Image"), "RawFormat")))
-                        .Add(New CodeAssignStatement(prop, _
+                        bloc.TrueStatements.Add(New CodeAssignStatement(prop, _
                                 New CodeMethodInvokeExpression( _
                                     New CodeMethodReferenceExpression( _
-                                        New CodeVariableReferenceExpression("ms"), "GetBuffer"))))
-                        .Add(New CodeMethodInvokeExpression( _
+                                        New CodeVariableReferenceExpression("ms"), "ToArray"))))
+                        bloc.TrueStatements.Add(New CodeMethodInvokeExpression( _
                                 New CodeMethodReferenceExpression( _
                                     New CodeVariableReferenceExpression("ms"), "Close")))
                     ElseIf ctrl.Control.GetType Is GetType(CheckBox) Then
@@ -176,9 +181,9 @@ Partial Public NotInheritable Class SmartClientWrapper
                                 .Add(bloc)
                             ' Any other field type, such as Int32 or Decimal, needs a static
                             ' Parse(String) on its CLR type, or the generated code will not
-                            ' compile.
+                            ' compile. The parse runs inside the Try, so bad text is reported.
                             Case Else
-                                .Add(New CodeAssignStatement(prop, _
+                                tc.TryStatements.Add(New CodeAssignStatement(prop, _
                                             New CodeMethodInvokeExpression( _
                                                 New CodeMethodReferenceExpression( _
                                                     New CodeTypeReferenceExpression(ctrl.DBField.CLRType), "Parse"), _
@@ -188,8 +193,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                     End If
                 Next
 
-                Dim tc As New CodeTryCatchFinallyStatement
-                ' Update runs first, so a throw skips the list refresh and the button changes and
+                ' Update runs first after the parsed values, so a throw skips the list refresh and the button changes and
                 ' leaves the form in its current state. After a success only Insert stays enabled.
                 With tc.TryStatements
                     .Add(New CodeMethodInvokeExpression( _
@@ -290,6 +294,8 @@ Partial Public NotInheritable Class SmartClientWrapper
                                                 New CodePropertyReferenceExpression( _
                                                     New CodeVariableReferenceExpression(ctrl.Control.Name), "SelectedValue"), _
                                                 "ToString"))
+                        Case Else
+                            expr = New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(ctrl.Control.Name), "Text")
                     End Select
 
                     Select Case ctrl.DBField.CLRType.Name

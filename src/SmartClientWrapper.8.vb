@@ -245,7 +245,8 @@ Partial Public NotInheritable Class SmartClientWrapper
                             .TrueStatements.Add(New CodeMethodReturnStatement(New CodePrimitiveExpression(False)))
                         End With
                         .Add(ifEscape)
-                    ElseIf objWrapper.Control.GetType Is GetType(PictureBox) Then
+                    ElseIf objWrapper.Control.GetType Is GetType(PictureBox) AndAlso Not objWrapper.DBField.IS_NULLABLE Then
+                        ' An image is required only for a column that does not allow nulls.
                         ifEscape = New CodeConditionStatement
                         With ifEscape
                             .Condition = New CodeBinaryOperatorExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "Image"), _
@@ -255,7 +256,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                             .TrueStatements.Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "Focus")))
                             .TrueStatements.Add(New CodeMethodReturnStatement(New CodePrimitiveExpression(False)))
                         End With
-
+                        .Add(ifEscape)
                     End If
                 Next
                 ' These checks run only after every required-field check has passed, because the

@@ -209,7 +209,7 @@ Public NotInheritable Class Template
             .WriteStartElement("VisualStudioProject")
 
             .WriteStartElement(ProjectFileType)
-            .WriteStartAttribute("ProjectType ")
+            .WriteStartAttribute("ProjectType")
             .WriteString("Web")
             .WriteEndAttribute()
 

@@ -326,10 +326,10 @@ Public NotInheritable Class WebFormWrapper
                                             New CodeMethodReferenceExpression( _
                                               New CodeTypeReferenceExpression("System.Web.HttpContext.Current.Server"), _
                                               "MapPath"), _
-                                            New CodeExpression() {New CodePrimitiveExpression("imagefile")})})))
+                                            New CodeExpression() {ImageFileName(cw)})})))
 
                         ' The stored image bytes are copied one at a time into the server file
-                        ' imagefile, and the Image control is then pointed at that file.
+                        ' that ImageFileName names, and the Image control is then pointed at it.
                         Dim iteration As New CodeIterationStatement
 
                         With iteration
@@ -386,23 +386,19 @@ Public NotInheritable Class WebFormWrapper
                         End With
 
                         ' add the iteration to the method
-                        .Statements.Add(iteration)
-
-                        .Statements.Add(New CodeMethodInvokeExpression( _
+                        ' fs is closed in a Finally, even when the copy throws.
+                        .Statements.Add(New CodeTryCatchFinallyStatement(New CodeStatement() {iteration}, New CodeCatchClause() {}, _
+                                        New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                                            New CodeMethodReferenceExpression( _
                                               New CodeVariableReferenceExpression("fs"), _
-                                              "Close")))
+                                              "Close")))}))
 
                         .Statements.Add( _
                                      New CodeAssignStatement( _
                                         New CodePropertyReferenceExpression( _
                                            New CodeVariableReferenceExpression(cw.Control.Name), _
                                            "ImageUrl"), _
-                                        New CodeMethodInvokeExpression( _
-                                           New CodeMethodReferenceExpression( _
-                                              New CodeTypeReferenceExpression("System.Web.HttpContext.Current.Server"), _
-                                              "MapPath"), _
-                                            New CodeExpression() {New CodePrimitiveExpression("imagefile")})))
+                                        ImageFileName(cw)))
 
 
                     Else
@@ -483,6 +479,16 @@ Public NotInheritable Class WebFormWrapper
         'add main method to type
         typeDeclaration.Members.Add(method)
 
+    End Function
+
+    ''' <summary>
+    ''' The server file that holds a picture's image between PopulateForm and Update, and the
+    ''' page-relative URL that shows it: "imagefile", the column name and the session id, so
+    ''' each session and column has a file of its own.
+    ''' </summary>
+    Private Function ImageFileName(ByVal cw As ControlWrapper) As CodeExpression
+        Return New CodeBinaryOperatorExpression(New CodePrimitiveExpression("imagefile" & cw.DBField.COLUMN_NAME & "_"), _
+            CodeBinaryOperatorType.Add, New CodePropertyReferenceExpression(New CodeTypeReferenceExpression("Session"), "SessionID"))
     End Function
 
     ''' <summary>
@@ -602,10 +608,10 @@ Public NotInheritable Class WebFormWrapper
                     column = cw.DBField.ORDINAL_POSITION_NEW
 
                     ' ORDINAL_POSITION is the field's 1-based position in the _ds row. It is a
-                    ' different number from ORDINAL_POSITION_NEW, the position in the grid,
-                    ' which is still used below for the image bytes in ds. DBNull.ToString
-                    ' gives an empty string, so a null bit leaves the check box unchecked and
-                    ' a null text field shows blank.
+                    ' different number from ORDINAL_POSITION_NEW, the position in the grid.
+                    ' The image bytes are read from dr by it too. DBNull.ToString gives an
+                    ' empty string, so a null bit leaves the check box unchecked, a null
+                    ' dropdown value clears the selection and a null text field shows blank.
                     value = New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeArrayIndexerExpression( _
                                        New CodeVariableReferenceExpression("dr"), New CodePrimitiveExpression(cw.DBField.ORDINAL_POSITION - 1)), "ToString"))
 
@@ -652,7 +658,7 @@ Public NotInheritable Class WebFormWrapper
                             With nullcondition
                                 .Condition = New CodeBinaryOperatorExpression(value, _
                                                                                    CodeBinaryOperatorType.ValueEquality, _
-                                                                                   New CodePrimitiveExpression("&nbsp;"))
+                                                                                   New CodePrimitiveExpression(""))
 
                                 .TrueStatements.Add(New CodeAssignStatement( _
                                                   New CodePropertyReferenceExpression( _
@@ -689,7 +695,7 @@ Public NotInheritable Class WebFormWrapper
                                             New CodeMethodReferenceExpression( _
                                               New CodeTypeReferenceExpression("System.Web.HttpContext.Current.Server"), _
                                               "MapPath"), _
-                                            New CodeExpression() {New CodePrimitiveExpression("imagefile")})})))
+                                            New CodeExpression() {ImageFileName(cw)})})))
 
                         Dim iteration As New CodeIterationStatement
 
@@ -704,10 +710,8 @@ Public NotInheritable Class WebFormWrapper
                                                         CodeBinaryOperatorType.Add, _
                                                         New CodePrimitiveExpression(1)))
 
-                            ' _rowid counts rows within the page on screen, while ds holds
-                            ' every row. The table row is PageSize * CurrentPageIndex +
-                            ' _rowid. Example: PageSize 5, page index 2 and grid row 3 give
-                            ' table row 13.
+                            ' The bytes come from dr, the row found by its key, so paging and
+                            ' sorting of the grid do not change which record's image is read.
                             .TestExpression = New CodeBinaryOperatorExpression( _
                                 New CodeVariableReferenceExpression("i"), _
                                 CodeBinaryOperatorType.LessThan, _
@@ -715,24 +719,8 @@ Public NotInheritable Class WebFormWrapper
                                     New CodeCastExpression( _
                                         GetType(Byte()), _
                                         New CodeArrayIndexerExpression( _
-                                            New CodeArrayIndexerExpression( _
-                                                New CodePropertyReferenceExpression( _
-                                                    New CodeArrayIndexerExpression( _
-                                                        New CodePropertyReferenceExpression( _
-                                                            New CodeVariableReferenceExpression("ds"), _
-                                                            "Tables"), _
-                                                        New CodePrimitiveExpression(0)), _
-                                                    "Rows"), _
-                                                New CodeBinaryOperatorExpression( _
-                                                    New CodeBinaryOperatorExpression( _
-                                                        New CodePropertyReferenceExpression( _
-                                                            New CodeVariableReferenceExpression("dgData"), "PageSize"), _
-                                                        CodeBinaryOperatorType.Multiply, _
-                                                        New CodePropertyReferenceExpression( _
-                                                            New CodeVariableReferenceExpression("dgData"), "CurrentPageIndex")), _
-                                                    CodeBinaryOperatorType.Add, _
-                                                    New CodeVariableReferenceExpression("_rowid"))), _
-                                            New CodePrimitiveExpression(column - 1))), _
+                                            New CodeVariableReferenceExpression("dr"), _
+                                            New CodePrimitiveExpression(cw.DBField.ORDINAL_POSITION - 1))), _
                                     "Length"))
 
                             .Statements.Add( _
@@ -744,46 +732,26 @@ Public NotInheritable Class WebFormWrapper
                                         New CodeCastExpression( _
                                             GetType(Byte()), _
                                             New CodeArrayIndexerExpression( _
-                                                New CodeArrayIndexerExpression( _
-                                                    New CodePropertyReferenceExpression( _
-                                                        New CodeArrayIndexerExpression( _
-                                                            New CodePropertyReferenceExpression( _
-                                                                New CodeVariableReferenceExpression("ds"), _
-                                                                "Tables"), _
-                                                            New CodePrimitiveExpression(0)), _
-                                                        "Rows"), _
-                                                    New CodeBinaryOperatorExpression( _
-                                                        New CodeBinaryOperatorExpression( _
-                                                            New CodePropertyReferenceExpression( _
-                                                                New CodeVariableReferenceExpression("dgData"), "PageSize"), _
-                                                            CodeBinaryOperatorType.Multiply, _
-                                                            New CodePropertyReferenceExpression( _
-                                                                New CodeVariableReferenceExpression("dgData"), "CurrentPageIndex")), _
-                                                        CodeBinaryOperatorType.Add, _
-                                                        New CodeVariableReferenceExpression("_rowid"))), _
-                                                New CodePrimitiveExpression(column - 1))), _
+                                                New CodeVariableReferenceExpression("dr"), _
+                                                New CodePrimitiveExpression(cw.DBField.ORDINAL_POSITION - 1))), _
                                         New CodeVariableReferenceExpression("i"))))
 
                         End With
 
                         ' add the iteration to the method
-                        .Statements.Add(iteration)
-
-                        .Statements.Add(New CodeMethodInvokeExpression( _
+                        ' fs is closed in a Finally, even when the copy throws.
+                        .Statements.Add(New CodeTryCatchFinallyStatement(New CodeStatement() {iteration}, New CodeCatchClause() {}, _
+                                        New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                                            New CodeMethodReferenceExpression( _
                                               New CodeVariableReferenceExpression("fs"), _
-                                              "Close")))
+                                              "Close")))}))
 
                         .Statements.Add( _
                                      New CodeAssignStatement( _
                                         New CodePropertyReferenceExpression( _
                                            New CodeVariableReferenceExpression(cw.Control.Name), _
                                            "ImageUrl"), _
-                                        New CodeMethodInvokeExpression( _
-                                           New CodeMethodReferenceExpression( _
-                                              New CodeTypeReferenceExpression("System.Web.HttpContext.Current.Server"), _
-                                              "MapPath"), _
-                                            New CodeExpression() {New CodePrimitiveExpression("imagefile")})))
+                                        ImageFileName(cw)))
 
 
                     Else
@@ -1193,8 +1161,8 @@ Public NotInheritable Class WebFormWrapper
                         Dim imagecondition As New CodeConditionStatement
                         With imagecondition
                             ' When no new file was chosen, the file input's Value is empty.
-                            ' The bytes are then read back from the server file imagefile,
-                            ' which PopulateForm wrote for this row, so the stored image is
+                            ' The bytes are then read back from the server file that
+                            ' ImageFileName names, which PopulateForm wrote for this row, so the stored image is
                             ' sent again unchanged. Otherwise the uploaded bytes replace it.
                             .Condition = New CodeBinaryOperatorExpression( _
                                 New CodePropertyReferenceExpression( _
@@ -1209,7 +1177,7 @@ Public NotInheritable Class WebFormWrapper
                                             New CodeMethodReferenceExpression( _
                                               New CodeTypeReferenceExpression("System.Web.HttpContext.Current.Server"), _
                                               "MapPath"), _
-                                            New CodeExpression() {New CodePrimitiveExpression("imagefile")}), _
+                                            New CodeExpression() {ImageFileName(cw)}), _
                                             New CodeVariableReferenceExpression("System.IO.FileMode." & System.Enum.GetName(GetType(System.IO.FileMode), FileMode.OpenOrCreate))})))
 
 
@@ -1628,7 +1596,8 @@ Public NotInheritable Class WebFormWrapper
 
     ''' <summary>
     ''' Builds RefreshForm, which clears every bound input for a new entry. A dropdown goes back
-    ''' to its first item, an image loses its URL, and everything else gets empty Text.
+    ''' to its first item, an image loses its URL, a check box is cleared, and everything else
+    ''' gets empty Text.
     ''' </summary>
     Private Function method_refresh(ByRef typeDeclaration As CodeTypeDeclaration)
         Dim method As CodeMemberMethod
@@ -1658,6 +1627,12 @@ Public NotInheritable Class WebFormWrapper
                                                 New CodeVariableReferenceExpression( _
                                                     cw.Control.Name), "ImageUrl"), _
                                             New CodePrimitiveExpression("")))
+                        ElseIf cw.Control.GetType Is GetType(CheckBox) Then
+                            .Statements.Add(New CodeAssignStatement( _
+                                             New CodePropertyReferenceExpression( _
+                                                New CodeVariableReferenceExpression( _
+                                                    cw.Control.Name), "Checked"), _
+                                            New CodePrimitiveExpression(False)))
                         Else
                             .Statements.Add(New CodeAssignStatement( _
                                     New CodePropertyReferenceExpression( _

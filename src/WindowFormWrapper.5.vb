@@ -43,6 +43,7 @@ Partial Public NotInheritable Class WindowFormWrapper
         Dim trycatchtmp As CodeTryCatchFinallyStatement
         Dim catchclausetmp As CodeCatchClause
         Dim constrexprtmp As CodeObjectCreateExpression
+        Dim imagecondition As CodeConditionStatement
 
 
         methodtmp = New CodeMemberMethod
@@ -62,6 +63,7 @@ Partial Public NotInheritable Class WindowFormWrapper
             constrexprtmp = New CodeObjectCreateExpression(New CodeTypeReference(CommonProperty.DALClassName))
             variabletmp = New CodeVariableDeclarationStatement(CommonProperty.DALClassName, m_obj_name, constrexprtmp)
             .Statements.Add(variabletmp)
+            trycatchtmp = New CodeTryCatchFinallyStatement()
             For Each conwrap As ControlWrapper In m_colControls
 
                 ' Controls with no field or no column name get no assignment, and neither do
@@ -73,12 +75,18 @@ Partial Public NotInheritable Class WindowFormWrapper
                     ' The type must match exactly, so a subclass of PictureBox, CheckBox, ComboBox
                     ' or TextBox matches no branch and gets no assignment.
                     If conwrap.Control.GetType Is GetType(PictureBox) Then
-                        .Statements.Add(New CodeVariableDeclarationStatement(GetType(MemoryStream), "ms", _
+                        ' Only a picture box that holds an image is saved; each one's stream is
+                        ' local to its own If block.
+                        imagecondition = New CodeConditionStatement(New CodeBinaryOperatorExpression(New CodePropertyReferenceExpression( _
+                                                            New CodeVariableReferenceExpression(conwrap.Control.Name), "Image"), _
+                                                            CodeBinaryOperatorType.IdentityInequality, New CodePrimitiveExpression(Nothing)))
+                        .Statements.Add(imagecondition)
+                        imagecondition.TrueStatements.Add(New CodeVariableDeclarationStatement(GetType(MemoryStream), "ms", _
                                                             New CodeObjectCreateExpression(GetType(MemoryStream))))
 
                         ' Saving with the image's own RawFormat keeps its original encoding in the
                         ' stored bytes.
-                        .Statements.Add(New CodeExpressionStatement( _
+                        imagecondition.TrueStatements.Add(New CodeExpressionStatement( _
                         New CodeMethodInvokeExpression( _
                         New CodeMethodReferenceExpression( _
                         New CodePropertyReferenceExpression( _
@@ -93,13 +101,13 @@ Partial Public NotInheritable Class WindowFormWrapper
                           "Image"), "RawFormat") _
                         )))
 
-                        ' The buffer is read before the stream is closed in the next statement.
-                        .Statements.Add(New CodeAssignStatement(controlchanging, New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
+                        ' The bytes written are read before the stream is closed in the next statement.
+                        imagecondition.TrueStatements.Add(New CodeAssignStatement(controlchanging, New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                                                             New CodeVariableReferenceExpression("ms"), _
-                                                            "GetBuffer"), _
+                                                            "ToArray"), _
                                                             New CodeExpression() {})))
 
-                        .Statements.Add(New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
+                        imagecondition.TrueStatements.Add(New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                                                             New CodeVariableReferenceExpression("ms"), _
                                                             "Close"), _
                                                             New CodeExpression() {})))
@@ -181,10 +189,9 @@ Partial Public NotInheritable Class WindowFormWrapper
                         Else
 
                             ' Any other type is parsed without a guard, e.g. Decimal.Parse("3.5").
-                            ' Blank or malformed text throws here. All these assignments run
-                            ' before the try block, so such errors are not shown by the message
-                            ' box below.
-                            .Statements.Add(New CodeAssignStatement(controlchanging, _
+                            ' Malformed text throws here, so the parse runs inside the try block
+                            ' and its error is shown by the message box below.
+                            trycatchtmp.TryStatements.Add(New CodeAssignStatement(controlchanging, _
                                                            New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                                                          New CodeTypeReferenceExpression(conwrap.DBField.CLRType), "Parse") _
                                                            , New CodePropertyReferenceExpression( _
@@ -198,7 +205,6 @@ Partial Public NotInheritable Class WindowFormWrapper
             
 
             'generate the try-catch exception block
-            trycatchtmp = New CodeTryCatchFinallyStatement()
             ' Insert runs first so PopulateList shows the new row. If Insert throws, the list
             ' refresh and button resets are skipped and only the message is shown.
             With trycatchtmp.TryStatements

@@ -80,6 +80,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                           (New CodeTypeReference(Me.CommonProperty.DALClassName))))
 
 
+                Dim objTry As New CodeTryCatchFinallyStatement
                 '// Set object property
                 For Each objControl As ControlWrapper In Me.m_colControls
                     ' A control with no DBField is not bound to a column and produces no
@@ -95,13 +96,17 @@ Partial Public NotInheritable Class WindowFormWrapper
                         ' keeps the new object's default.
                         If objControl.Control.GetType() Is GetType(PictureBox) Then
                             '========================================================
-                            '// isi bidang gambar
-                            '// declare memory stream
-                            .Add(New CodeVariableDeclarationStatement(GetType(System.IO.MemoryStream), "ms", _
+                            '// isi bidang gambar, only when the picture box holds an image
+                            objCondition = New CodeConditionStatement(New CodeBinaryOperatorExpression( _
+                                                New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(objControl.Control.Name), "Image"), _
+                                                CodeBinaryOperatorType.IdentityInequality, New CodePrimitiveExpression(Nothing)))
+                            .Add(objCondition)
+                            '// declare memory stream, local to this picture box's If block
+                            objCondition.TrueStatements.Add(New CodeVariableDeclarationStatement(GetType(System.IO.MemoryStream), "ms", _
                                                                 New CodeObjectCreateExpression(GetType(System.IO.MemoryStream))))
 
                             '// ms.Save()
-                            .Add(New CodeMethodInvokeExpression( _
+                            objCondition.TrueStatements.Add(New CodeMethodInvokeExpression( _
                                         New CodeMethodReferenceExpression( _
                                             New CodePropertyReferenceExpression( _
                                                 New CodeVariableReferenceExpression(objControl.Control.Name), "Image"), "Save"), _
@@ -111,13 +116,13 @@ Partial Public NotInheritable Class WindowFormWrapper
                                                     New CodeVariableReferenceExpression(objControl.Control.Name), "Image"), "RawFormat")))
 
 
-                            '// obj_property_ref = memory_stream.Buffer
-                            .Add(New CodeAssignStatement(objRef, _
+                            '// obj_property_ref = memory_stream.ToArray()
+                            objCondition.TrueStatements.Add(New CodeAssignStatement(objRef, _
                                                          New CodeMethodInvokeExpression( _
                                                             New CodeMethodReferenceExpression( _
-                                                                New CodeVariableReferenceExpression("ms"), "GetBuffer"))))
+                                                                New CodeVariableReferenceExpression("ms"), "ToArray"))))
                             '// ms.Close()
-                            .Add(New CodeMethodInvokeExpression( _
+                            objCondition.TrueStatements.Add(New CodeMethodInvokeExpression( _
                                         New CodeMethodReferenceExpression( _
                                                             New CodeVariableReferenceExpression("ms"), "Close")))
                             '========================================================
@@ -208,8 +213,8 @@ Partial Public NotInheritable Class WindowFormWrapper
                                     '========================================================
 
                                 Case Else
-                                    '// obj_prop_ref = type.parse(txtbox.Text)
-                                    .Add(New CodeAssignStatement(objRef, _
+                                    '// obj_prop_ref = type.parse(txtbox.Text), inside the Try
+                                    objTry.TryStatements.Add(New CodeAssignStatement(objRef, _
                                                                  New CodeMethodInvokeExpression( _
                                                                     New CodeMethodReferenceExpression( _
                                                                             New CodeTypeReferenceExpression(objControl.DBField.CLRType), "Parse"), _
@@ -224,9 +229,8 @@ Partial Public NotInheritable Class WindowFormWrapper
 
 
                 '// Update
-                Dim objTry As New CodeTryCatchFinallyStatement
-                ' The Try covers only the save and the steps after it. The property assignments
-                ' generated above run before it, outside this Try.
+                ' The Try covers the parsed text box values above, the save and the steps after
+                ' it. The other property assignments run before it, outside this Try.
                 With objTry
                     With .TryStatements
                         ' PopulateList, the button changes and RefreshForm follow Update in the
@@ -351,6 +355,10 @@ Partial Public NotInheritable Class WindowFormWrapper
                                             New CodeMethodReferenceExpression( _
                                                 New CodePropertyReferenceExpression( _
                                                     New CodeVariableReferenceExpression(objControl.Control.Name), "SelectedValue"), "ToString"))
+                                Case Else
+                                    objCompare = _
+                                        New CodePropertyReferenceExpression( _
+                                                        New CodeVariableReferenceExpression(objControl.Control.Name), "Text")
                             End Select
 
                             '// assign value to object

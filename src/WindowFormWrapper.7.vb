@@ -223,7 +223,8 @@ Partial Public NotInheritable Class WindowFormWrapper
                             End With
                         End With
                         .Add(conditionstatement)
-                    ElseIf listControl.Control.GetType Is GetType(PictureBox) Then
+                    ElseIf listControl.Control.GetType Is GetType(PictureBox) AndAlso Not listControl.DBField Is Nothing AndAlso Not listControl.DBField.IS_NULLABLE Then
+                        ' An image is required only for a column that does not allow nulls.
                         conditionstatement = New CodeConditionStatement
                         With conditionstatement
                             .Condition = New CodeBinaryOperatorExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(listControl.Control.Name), "Image"), CodeBinaryOperatorType.IdentityEquality, New CodePrimitiveExpression(Nothing))

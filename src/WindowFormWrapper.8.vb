@@ -138,14 +138,15 @@ Partial Public NotInheritable Class WindowFormWrapper
                         ctrl.DBField.PRIMARY_KEY Then
                             ' Builds a filter from every primary key column, joined with " and ".
                             ' col_name is empty on the first pass, so the first term gets no
-                            ' prefix. For keys Id and Code with row texts 5 and A, the result is
-                            ' Id='5' and Code='A'.
+                            ' prefix. Single quotes in a value are doubled. For keys Id and Code
+                            ' with row texts 5 and O'B, the result is Id='5' and Code='O''B'.
                             .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("_criteria"), _
                                 New CodeBinaryOperatorExpression(New CodeBinaryOperatorExpression( _
                                 New CodeVariableReferenceExpression("_criteria"), CodeBinaryOperatorType.Add, _
                                 New CodePrimitiveExpression(col_name & ctrl.DBField.COLUMN_NAME & "='")), _
                                 CodeBinaryOperatorType.Add, _
                                 New CodeBinaryOperatorExpression( _
+                                New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                                 New CodePropertyReferenceExpression( _
                                  New CodeArrayIndexerExpression( _
                                  New CodePropertyReferenceExpression( _
@@ -155,7 +156,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                                  New CodePrimitiveExpression(0)), _
                              "SubItems"), _
                              New CodePrimitiveExpression(ctrl.DBField.ORDINAL_POSITION - 1)), _
-                             "Text"), _
+                             "Text"), "Replace"), New CodePrimitiveExpression("'"), New CodePrimitiveExpression("''")), _
                              CodeBinaryOperatorType.Add, _
                                 New CodePrimitiveExpression("'")))))
                             col_name = " and "

@@ -238,9 +238,9 @@ Partial Public NotInheritable Class WindowFormWrapper
             .BaseTypes.Add("System.Windows.Forms.Form")
         End With
 
-        ' These are appended to Controls on every call, before layout, so ControlProperties
-        ' can size the tab control.
-        If Me.CommonProperty.Template = EnumTemplate.GridOnTab Then
+        ' These are appended to Controls once, before layout, so ControlProperties can size the
+        ' tab control.
+        If Me.CommonProperty.Template = EnumTemplate.GridOnTab AndAlso Not Controls.Cast(Of ControlWrapper).Any(Function(c) c.Control.Name = "TabControl1") Then
             Controls.Add(New ControlWrapper(New TabControl, "TabControl1"))
             Controls.Add(New ControlWrapper(New TabPage, "TabPage1", "Select"))
             Controls.Add(New ControlWrapper(New TabPage, "TabPage2", "Details"))

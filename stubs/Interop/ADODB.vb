@@ -17,6 +17,10 @@ Namespace ADODB
         Public Sub Open()
             Throw New NotSupportedException("ADODB.Connection cannot open """ & m_sConnectionString & """: no OLE DB provider is installed on this machine.")
         End Sub
+
+        ' Open never succeeds here, so there is nothing to close.
+        Public Sub Close()
+        End Sub
     End Class
 
 End Namespace
