@@ -685,8 +685,18 @@ Public NotInheritable Class WebFormWrapper
                         assignstatement = Nothing
 
                     ElseIf cw.Control.GetType Is GetType(PictureBox) Then
+                        ' A null image clears the picture and deletes its file, so Update cannot
+                        ' read another row's image back. Otherwise the image is written to its
+                        ' file, with fs local to that Else block.
+                        Dim imagecondition As New CodeConditionStatement(New CodeBinaryOperatorExpression( _
+                            New CodeArrayIndexerExpression(New CodeVariableReferenceExpression("dr"), New CodePrimitiveExpression(cw.DBField.ORDINAL_POSITION - 1)), _
+                            CodeBinaryOperatorType.IdentityEquality, New CodePropertyReferenceExpression(New CodeTypeReferenceExpression(GetType(System.DBNull)), "Value")), _
+                            New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(cw.Control.Name), "ImageUrl"), New CodePrimitiveExpression("")), _
+                            New CodeExpressionStatement(New CodeMethodInvokeExpression(New CodeTypeReferenceExpression(GetType(System.IO.File)), "Delete", _
+                                New CodeMethodInvokeExpression(New CodeTypeReferenceExpression("System.Web.HttpContext.Current.Server"), "MapPath", ImageFileName(cw)))))
+                        .Statements.Add(imagecondition)
                         'write image to file
-                        .Statements.Add(New CodeVariableDeclarationStatement(GetType(System.IO.FileStream), "fs", _
+                        imagecondition.FalseStatements.Add(New CodeVariableDeclarationStatement(GetType(System.IO.FileStream), "fs", _
                                                     New CodeMethodInvokeExpression( _
                                           New CodeMethodReferenceExpression( _
                                                 New CodeTypeReferenceExpression(GetType(System.IO.File)), _
@@ -740,13 +750,13 @@ Public NotInheritable Class WebFormWrapper
 
                         ' add the iteration to the method
                         ' fs is closed in a Finally, even when the copy throws.
-                        .Statements.Add(New CodeTryCatchFinallyStatement(New CodeStatement() {iteration}, New CodeCatchClause() {}, _
+                        imagecondition.FalseStatements.Add(New CodeTryCatchFinallyStatement(New CodeStatement() {iteration}, New CodeCatchClause() {}, _
                                         New CodeStatement() {New CodeExpressionStatement(New CodeMethodInvokeExpression( _
                                            New CodeMethodReferenceExpression( _
                                               New CodeVariableReferenceExpression("fs"), _
                                               "Close")))}))
 
-                        .Statements.Add( _
+                        imagecondition.FalseStatements.Add( _
                                      New CodeAssignStatement( _
                                         New CodePropertyReferenceExpression( _
                                            New CodeVariableReferenceExpression(cw.Control.Name), _
@@ -877,10 +887,14 @@ Public NotInheritable Class WebFormWrapper
 
                         If cw.Control.GetType Is GetType(PictureBox) Then
 
-                            ' The whole upload is read into one array sized by
-                            ' PostedFile.ContentLength, and that array is assigned to the
-                            ' column's property.
-                            .Statements.Add(New CodeVariableDeclarationStatement( _
+                            ' When a file was chosen (Value is not empty), the whole upload is
+                            ' read into one array sized by PostedFile.ContentLength, local to
+                            ' that Else block, and that array is assigned to the column's property.
+                            Dim filecondition As New CodeConditionStatement(New CodeBinaryOperatorExpression( _
+                                New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("file" & cw.DBField.COLUMN_NAME), "Value"), _
+                                CodeBinaryOperatorType.ValueEquality, New CodePrimitiveExpression("")))
+                            .Statements.Add(filecondition)
+                            filecondition.FalseStatements.Add(New CodeVariableDeclarationStatement( _
                                     GetType(Byte()), "arrImage", _
                                     New CodeArrayCreateExpression( _
                                        GetType(Byte()), New CodePropertyReferenceExpression( _
@@ -888,7 +902,7 @@ Public NotInheritable Class WebFormWrapper
                                                            New CodeVariableReferenceExpression("file" & cw.DBField.COLUMN_NAME), "PostedFile"), "ContentLength"))))
 
 
-                            .Statements.Add(New CodeMethodInvokeExpression( _
+                            filecondition.FalseStatements.Add(New CodeMethodInvokeExpression( _
                                         New CodeMethodReferenceExpression( _
                                             New CodePropertyReferenceExpression( _
                                                 New CodePropertyReferenceExpression( _
@@ -901,7 +915,7 @@ Public NotInheritable Class WebFormWrapper
                                                                          New CodePropertyReferenceExpression( _
                                                                             New CodeVariableReferenceExpression("file" & cw.DBField.COLUMN_NAME), "PostedFile"), "ContentLength"))))
 
-                            .Statements.Add(New CodeAssignStatement(column, _
+                            filecondition.FalseStatements.Add(New CodeAssignStatement(column, _
                                             New CodeVariableReferenceExpression("arrImage")))
 
 

@@ -82,4 +82,99 @@ Public Class FormWrapperTests
         Assert.Contains("Protected ddlCategoryID As DropDownList", code)
         Assert.Contains("Sub btnInsert_Click(", code)
     End Sub
+
+    Private Function Generate(ByVal settings As CommonProperty) As String
+        Dim oTemplate As New Template With {.CommonProperty = settings, .Controls = settings.Controls, .BuildAssociatedFiles = False}
+        oTemplate.GenerateOutput()
+        Return settings.Path
+    End Function
+
+    ''' <summary>
+    ''' The text of one generated C# method, from its name to its closing brace.
+    ''' </summary>
+    Private Shared Function Method(ByVal code As String, ByVal name As String) As String
+        Return Text.RegularExpressions.Regex.Match(code, "(void|bool) " & name & "\(.*?\n        }", Text.RegularExpressions.RegexOptions.Singleline).Value
+    End Function
+
+    ''' <summary>
+    ''' Photos has a required Picture and a nullable Thumbnail: each picture box keeps its own
+    ''' stream, file and array, saves only the bytes written, and only Picture is required.
+    ''' </summary>
+    <Fact>
+    Public Sub TwoPictureBoxes_WindowAndWebFormsCompile_EachImageIsSavedOnItsOwn()
+        Dim path As String = Generate(m_oStandIn.NewSettings(EnumOutputForm.WindowForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
+        Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Windows.Forms.dll", IO.Path.Combine(path, "ProductsData.cs"), IO.Path.Combine(path, "ProductsForm.cs")))
+        Dim code As String = IO.File.ReadAllText(IO.Path.Combine(path, "ProductsForm.cs"))
+        For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
+            Assert.Contains("if ((picThumbnail.Image != null)) {", Method(code, handler))
+            Assert.Contains("obj_ProductsData.Thumbnail = ms.ToArray();", Method(code, handler))
+        Next
+        Assert.Contains("Please select an image for picture", Method(code, "IsValidForm"))
+        Assert.DoesNotContain("thumbnail", Method(code, "IsValidForm"))
+
+        path = Generate(m_oStandIn.NewSettings(EnumOutputForm.WebForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
+        Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Web.dll", IO.Path.Combine(path, "ProductsData.cs"), IO.Path.Combine(path, "ProductsForm.aspx.cs")))
+        Dim populate As String = Method(IO.File.ReadAllText(IO.Path.Combine(path, "ProductsForm.aspx.cs")), "PopulateForm")
+        Assert.Contains("fs.WriteByte(((byte[])(dr[3]))[i]);", populate)
+        Assert.Contains("imgThumbnail.ImageUrl = (""imagefileThumbnail_"" + Session.SessionID);", populate)
+
+        path = Generate(m_oStandIn.NewSettings(EnumOutputForm.SmartDevice, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
+        code = IO.File.ReadAllText(IO.Path.Combine(path, "ProductsForm.cs"))
+        For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
+            Assert.Contains("if ((picThumbnail.Image != null)) {", Method(code, handler))
+            Assert.Contains("obj_ProductsData.Thumbnail = ms.ToArray();", Method(code, handler))
+        Next
+        Assert.Contains("Please select an image for picture", Method(code, "IsValidForm"))
+        Assert.DoesNotContain("thumbnail", Method(code, "IsValidForm"))
+        Assert.Contains("btnPicture.Size = new System.Drawing.Size(20, 20);", code)
+    End Sub
+
+    ''' <summary>
+    ''' A row is found by its key text with quotes doubled, and only when a row is focused; a
+    ''' text box that does not parse is reported by the handler's catch.
+    ''' </summary>
+    <Fact>
+    Public Sub FormsFindTheRowByItsKey_AndParseInsideTheirTry()
+        Dim code As String = IO.File.ReadAllText(IO.Path.Combine(Generate(m_oStandIn.NewSettings(EnumOutputForm.WindowForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop)), "ProductsForm.cs"))
+        Assert.Contains(".SubItems[0].Text.Replace(""\'"", ""\'\'"")", Method(code, "PopulateForm"))
+        For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
+            Assert.InRange(Method(code, handler).IndexOf("try {"), 0, Method(code, handler).IndexOf("decimal.Parse(txtUnitPrice.Text)"))
+        Next
+
+        code = IO.File.ReadAllText(IO.Path.Combine(Generate(m_oStandIn.NewSettings(EnumOutputForm.SmartDevice, EnumLanguage.CSharp, EnumTemplate.GridOnTop)), "ProductsForm.cs"))
+        Dim populate As String = Method(code, "PopulateForm")
+        Assert.Contains(".SubItems[0].Text.Replace(""\'"", ""\'\'"")", populate)
+        Assert.InRange(populate.IndexOf("if ((obj_ListViewItem == null)) {"), 0, populate.IndexOf("lvwData.FocusedItem.SubItems"))
+        For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
+            Assert.InRange(Method(code, handler).IndexOf("try {"), 0, Method(code, handler).IndexOf("decimal.Parse(txtUnitPrice.Text)"))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A key shown in a control other than a text box, check box or combo box is read from its
+    ''' Text, in the window and the device form alike.
+    ''' </summary>
+    <Theory>
+    <InlineData(EnumOutputForm.WindowForm)>
+    <InlineData(EnumOutputForm.SmartDevice)>
+    Public Sub Delete_ReadsAKeyShownInAnotherControl(ByVal outputType As EnumOutputForm)
+        Dim settings As CommonProperty = m_oStandIn.NewSettings(outputType, EnumLanguage.CSharp, EnumTemplate.GridOnTop)
+        For Each wrapper As ControlWrapper In settings.Controls
+            If wrapper.Control.Name = "txtProductID" Then wrapper.Control = New Label With {.Name = "lblProductIDValue"}
+        Next
+        Dim code As String = IO.File.ReadAllText(IO.Path.Combine(Generate(settings), "ProductsForm.cs"))
+        Assert.Contains("obj_ProductsData.ProductID = int.Parse(lblProductIDValue.Text);", Method(code, "btnDelete_Click"))
+    End Sub
+
+    ''' <summary>
+    ''' The web form takes its values from the DataRow: a null dropdown value reads as "", and
+    ''' RefreshForm clears a check box without touching its caption.
+    ''' </summary>
+    <Fact>
+    Public Sub WebForm_NullDropdownClearsItsSelection_RefreshUnchecksCheckBoxes()
+        Dim code As String = IO.File.ReadAllText(IO.Path.Combine(Generate(m_oStandIn.NewSettings(EnumOutputForm.WebForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop)), "ProductsForm.aspx.cs"))
+        Assert.Contains("if ((dr[3].ToString() == """")) {", Method(code, "PopulateForm"))
+        Assert.Contains("chkDiscontinued.Checked = false;", Method(code, "RefreshForm"))
+        Assert.DoesNotContain("chkDiscontinued.Text", Method(code, "RefreshForm"))
+    End Sub
 End Class

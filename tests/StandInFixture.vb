@@ -19,15 +19,16 @@ Public NotInheritable Class StandInFixture
     End Property
 
     ''' <summary>
-    ''' Settings as the example fills them, for the Products table, writing into a new folder.
+    ''' Settings as the example fills them, for the Products table unless another is named,
+    ''' writing into a new folder.
     ''' </summary>
-    Public Function NewSettings(ByVal outputType As EnumOutputForm, ByVal language As EnumLanguage, ByVal template As EnumTemplate) As CommonProperty
+    Public Function NewSettings(ByVal outputType As EnumOutputForm, ByVal language As EnumLanguage, ByVal template As EnumTemplate, Optional ByVal tableName As String = "Products") As CommonProperty
         Dim settings As New CommonProperty
         With settings
             .ConnectionType = DBWrapper.PROVIDER_TYPE.PROVIDER_SQLCLIENT
             .ConnectionString = ConnectionString
             .DataSource = "\Program Files\Sample\Products.sdf"
-            .TableName = "Products"
+            .TableName = tableName
             .DALClassName = "ProductsData"
             .FormName = "ProductsForm"
             .ProjectFileName = "ProductsProject"
@@ -37,7 +38,7 @@ Public NotInheritable Class StandInFixture
             .Template = template
             .HideColumns = New Integer() {}
             .HideColumnsNewIndex = ""
-            .Controls = Codestarter.Example.Program.BuildControls(ConnectionString, "Products")
+            .Controls = Codestarter.Example.Program.BuildControls(ConnectionString, tableName)
         End With
         IO.Directory.CreateDirectory(settings.Path)
         Return settings

@@ -51,6 +51,14 @@ Public Class TemplateTests
         Assert.Contains("<File RelPath=""ProductsData.cs"" SubType=""Code"" BuildAction=""Compile"" />", project)
 
         Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Windows.Forms.dll", IO.Path.Combine(path, "ProductsData.cs"), IO.Path.Combine(path, "ProductsForm.cs")))
+
+        ' The data class runs against the stand-in: no criteria, Nothing or empty, adds no where.
+        Dim compiled As CodeDom.Compiler.CompilerResults = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromFile(New CodeDom.Compiler.CompilerParameters({"System.dll", "System.Data.dll", "System.Xml.dll"}), IO.Path.Combine(path, "ProductsData.cs"))
+        Dim dataObject As Object = compiled.CompiledAssembly.CreateInstance("Sample.ProductsData")
+        For Each criteria As String In {Nothing, ""}
+            Dim ds As Data.DataSet = dataObject.GetRecords(False, criteria)
+            Assert.Equal("Chai", ds.Tables(0).Rows(0)("ProductName"))
+        Next
     End Sub
 
     <Fact>
@@ -59,6 +67,7 @@ Public Class TemplateTests
         Assert.Equal({"ProductsData.cs", "ProductsForm.aspx", "ProductsForm.aspx.cs", "ProductsProject.csproj", "ProductsProject.csproj.webinfo", "web.config"}, Files(path))
 
         Dim project As String = Read(path, "ProductsProject.csproj")
+        Assert.Contains("<CSHARP ProjectType=""Web"">", project)
         Assert.Contains("<File RelPath=""ProductsForm.aspx.cs"" DependentUpon=""ProductsForm.aspx"" SubType=""ASPXCodeBehind"" BuildAction=""Compile"" />", project)
         Assert.Contains("<File RelPath=""ProductsData.cs"" SubType=""Code"" BuildAction=""Compile"" />", project)
         Assert.Contains("<Reference Name=""System.Web"" AssemblyName=""System.Web"" />", project)
@@ -79,6 +88,7 @@ Public Class TemplateTests
         Assert.Contains("m_sConnectionString = ""\Program Files\Sample\Products.sdf""", data)
         Assert.Contains("New SqlCeParameter(""@ProductName"", SqlDbType.NVarChar)", data)
         Assert.Contains("Dim sSql As String = ""DELETE FROM Products WHERE ProductID = @ProductID""", data)
+        Assert.Contains("If (String.IsNullOrEmpty(criteria) = false) Then", data)
 
         Assert.Contains("Public Class ProductsForm", Read(path, "ProductsForm.vb"))
 

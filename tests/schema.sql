@@ -19,3 +19,9 @@ CREATE TABLE Products (
 INSERT INTO Categories (CategoryID, CategoryName) VALUES (1, 'Beverages');
 INSERT INTO Suppliers (SupplierID, CompanyName) VALUES (1, 'Exotic Liquids');
 INSERT INTO Products (ProductID, ProductName, SupplierID, CategoryID, Discontinued) VALUES (1, 'Chai', 1, 1, 0);
+CREATE TABLE Photos (
+    PhotoID int IDENTITY(1,1) PRIMARY KEY,
+    Caption nvarchar(40) NOT NULL,
+    Picture image NOT NULL,
+    Thumbnail image NULL
+);
