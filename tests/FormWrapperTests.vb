@@ -102,31 +102,27 @@ Public Class FormWrapperTests
     ''' </summary>
     <Fact>
     Public Sub TwoPictureBoxes_WindowAndWebFormsCompile_EachImageIsSavedOnItsOwn()
-        Dim path As String = Generate(m_oStandIn.NewSettings(EnumOutputForm.WindowForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
-        Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Windows.Forms.dll", IO.Path.Combine(path, "ProductsData.cs"), IO.Path.Combine(path, "ProductsForm.cs")))
-        Dim code As String = IO.File.ReadAllText(IO.Path.Combine(path, "ProductsForm.cs"))
-        For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
-            Assert.Contains("if ((picThumbnail.Image != null)) {", Method(code, handler))
-            Assert.Contains("obj_ProductsData.Thumbnail = ms.ToArray();", Method(code, handler))
+        For Each outputType As EnumOutputForm In {EnumOutputForm.WindowForm, EnumOutputForm.SmartDevice}
+            Dim formPath As String = Generate(m_oStandIn.NewSettings(outputType, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
+            Dim code As String = IO.File.ReadAllText(IO.Path.Combine(formPath, "ProductsForm.cs"))
+            For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
+                Assert.Contains("if ((picThumbnail.Image != null)) {", Method(code, handler))
+                Assert.Contains("obj_ProductsData.Thumbnail = ms.ToArray();", Method(code, handler))
+            Next
+            Assert.Contains("Please select an image for picture", Method(code, "IsValidForm"))
+            Assert.DoesNotContain("thumbnail", Method(code, "IsValidForm"))
+            If outputType = EnumOutputForm.WindowForm Then
+                Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Windows.Forms.dll", IO.Path.Combine(formPath, "ProductsData.cs"), IO.Path.Combine(formPath, "ProductsForm.cs")))
+            Else
+                Assert.Contains("btnPicture.Size = new System.Drawing.Size(20, 20);", code)
+            End If
         Next
-        Assert.Contains("Please select an image for picture", Method(code, "IsValidForm"))
-        Assert.DoesNotContain("thumbnail", Method(code, "IsValidForm"))
 
-        path = Generate(m_oStandIn.NewSettings(EnumOutputForm.WebForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
+        Dim path As String = Generate(m_oStandIn.NewSettings(EnumOutputForm.WebForm, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
         Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Web.dll", IO.Path.Combine(path, "ProductsData.cs"), IO.Path.Combine(path, "ProductsForm.aspx.cs")))
         Dim populate As String = Method(IO.File.ReadAllText(IO.Path.Combine(path, "ProductsForm.aspx.cs")), "PopulateForm")
         Assert.Contains("fs.WriteByte(((byte[])(dr[3]))[i]);", populate)
         Assert.Contains("imgThumbnail.ImageUrl = (""imagefileThumbnail_"" + Session.SessionID);", populate)
-
-        path = Generate(m_oStandIn.NewSettings(EnumOutputForm.SmartDevice, EnumLanguage.CSharp, EnumTemplate.GridOnTop, "Photos"))
-        code = IO.File.ReadAllText(IO.Path.Combine(path, "ProductsForm.cs"))
-        For Each handler As String In {"btnInsert_Click", "btnUpdate_Click"}
-            Assert.Contains("if ((picThumbnail.Image != null)) {", Method(code, handler))
-            Assert.Contains("obj_ProductsData.Thumbnail = ms.ToArray();", Method(code, handler))
-        Next
-        Assert.Contains("Please select an image for picture", Method(code, "IsValidForm"))
-        Assert.DoesNotContain("thumbnail", Method(code, "IsValidForm"))
-        Assert.Contains("btnPicture.Size = new System.Drawing.Size(20, 20);", code)
     End Sub
 
     ''' <summary>
