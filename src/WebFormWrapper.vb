@@ -605,8 +605,6 @@ Public NotInheritable Class WebFormWrapper
             For Each cw In m_colControls
                 If Not cw.DBField Is Nothing Then
 
-                    column = cw.DBField.ORDINAL_POSITION_NEW
-
                     ' ORDINAL_POSITION is the field's 1-based position in the _ds row. It is a
                     ' different number from ORDINAL_POSITION_NEW, the position in the grid.
                     ' The image bytes are read from dr by it too. DBNull.ToString gives an
