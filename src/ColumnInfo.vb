@@ -6,7 +6,7 @@ Imports System.Data.OleDb
 ''' </summary>
 Public NotInheritable Class ColumnInfo
     Private m_szColumnName As String
-    Private m_szDefalutValue As String
+    Private m_szDefaultValue As String
     Private m_bHasDefault As Boolean      'This flag indicates whether the column has default values.
     Private m_nDataType As Integer
     Private m_szTableName As String
@@ -32,10 +32,9 @@ Public NotInheritable Class ColumnInfo
         'Purpose: setup table data info
         'Comment: This is the constructor.
         m_sForeignKeyTableName = Nothing
-        ' Both enums have BigInt and Empty as their zero value, so a new instance reports
-        ' SqlDbType.BigInt and OleDbType.Empty until these are set.
-        m_oSqlDbType = 0
-        m_oOleDbType = 0
+        ' A new instance reports SqlDbType.BigInt and OleDbType.Empty until these are set.
+        m_oSqlDbType = System.Data.SqlDbType.BigInt
+        m_oOleDbType = System.Data.OleDb.OleDbType.Empty
         ' CLRType stays Nothing until a caller sets it; nothing here derives it from DATA_TYPE or
         ' the two enum types.
         m_oCLRType = Nothing
@@ -52,10 +51,10 @@ Public NotInheritable Class ColumnInfo
         m_bPrimaryKey = False
         m_bForeignKey = False
         m_szForeignKeyQuery = Nothing
-        ' Zero converts to False, so a new column has no default and is not nullable.
-        m_bHasDefault = 0
-        m_szDefalutValue = Nothing
-        m_bIsNullable = 0
+        ' A new column has no default and is not nullable.
+        m_bHasDefault = False
+        m_szDefaultValue = Nothing
+        m_bIsNullable = False
         m_sForeignKeyColumnName = Nothing
     End Sub
     ''' <summary>
@@ -140,10 +139,10 @@ Public NotInheritable Class ColumnInfo
     End Property
     Public Property DEFAULT_VALUE() As String
         Get
-            Return m_szDefalutValue
+            Return m_szDefaultValue
         End Get
         Set(ByVal Value As String)
-            m_szDefalutValue = Value
+            m_szDefaultValue = Value
         End Set
     End Property
 

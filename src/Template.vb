@@ -92,7 +92,7 @@ Public NotInheritable Class Template
 
         strWebConfig = Me.CommonProperty.Path & "\" & "web.config"
 
-        BulildProjectFile_WebForm(strProjectFileName)
+        BuildProjectFile_WebForm(strProjectFileName)
         ' Gets the project file path itself and appends ".webinfo", so the two names always
         ' stay in step.
         BuildWebInfoFile_WebForm(strProjectFileName)
@@ -195,7 +195,7 @@ Public NotInheritable Class Template
     ''' The root child element is named after the language ("CSHARP" or "VisualBasic"), and
     ''' Build and Files sit under it as siblings.
     ''' </summary>
-    Private Sub BulildProjectFile_WebForm(ByVal outputfile As String)
+    Private Sub BuildProjectFile_WebForm(ByVal outputfile As String)
         Dim ProjectFileType As String = "VisualBasic"
         Dim FileTypeExt As String = ".vb"
         If Me.CommonProperty.Language = EnumLanguage.CSharp Then
@@ -347,9 +347,9 @@ Public NotInheritable Class Template
 
 
         ' Path "C:\Out", ProjectFileName "Orders" and C# give "C:\Out\Orders.csdproj".
-        Dim bdlWriter As New XmlTextWriter(Me.CommonProperty.Path & "\" & Me.CommonProperty.ProjectFileName & ProjectFileExt, System.Text.Encoding.UTF8)
+        Dim objXmlWriter As New XmlTextWriter(Me.CommonProperty.Path & "\" & Me.CommonProperty.ProjectFileName & ProjectFileExt, System.Text.Encoding.UTF8)
 
-        With bdlWriter
+        With objXmlWriter
             .WriteStartDocument(True)
             .WriteStartElement("VisualStudioProject")
             .WriteStartElement(ProjectFileType)
@@ -534,9 +534,9 @@ Public NotInheritable Class Template
 
 
         ' Path "C:\Out", ProjectFileName "Orders" and VB give "C:\Out\Orders.vbproj".
-        Dim bdlWriter As New XmlTextWriter(Me.CommonProperty.Path & "\" & Me.CommonProperty.ProjectFileName & ProjectFileExt, System.Text.Encoding.UTF8)
+        Dim objXmlWriter As New XmlTextWriter(Me.CommonProperty.Path & "\" & Me.CommonProperty.ProjectFileName & ProjectFileExt, System.Text.Encoding.UTF8)
 
-        With bdlWriter
+        With objXmlWriter
             .WriteStartDocument(True)
             .WriteStartElement("VisualStudioProject")
             .WriteStartElement(ProjectFileType)
