@@ -223,7 +223,7 @@ Public NotInheritable Class SQLCeTableWrapper
                         .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_param"), _
                             New CodeObjectCreateExpression("SqlCeParameter", _
                                 New CodePrimitiveExpression("@" + col.COLUMN_NAME), _
-                                New CodeVariableReferenceExpression("SqlDbType." + CStr([Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH)))))))
+                                New CodeVariableReferenceExpression("SqlDbType." + [Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH))))))
 
                         .Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("obj_param"), "Value"), New CodeVariableReferenceExpression(strVarPrefix + col.COLUMN_NAME)))
                         .Add(New CodeMethodInvokeExpression(New CodePropertyReferenceExpression _
@@ -263,7 +263,7 @@ Public NotInheritable Class SQLCeTableWrapper
                 For Each col In obj_Columns
                     If col.PRIMARY_KEY = False AndAlso col.IS_IDENTITY = False AndAlso col.CLRType IsNot GetType(Guid) Then
                         If Me.CommonProperty.HiddenColumnNames Is Nothing OrElse (Me.CommonProperty.HiddenColumnNames Is Nothing = False And Array.IndexOf(Me.CommonProperty.HiddenColumnNames, col.COLUMN_NAME) = -1) Then
-                            .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_param"), New CodeObjectCreateExpression("SqlCeParameter", New CodePrimitiveExpression("@" + col.COLUMN_NAME), New CodeVariableReferenceExpression("SqlDbType." + CStr([Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH)))))))
+                            .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_param"), New CodeObjectCreateExpression("SqlCeParameter", New CodePrimitiveExpression("@" + col.COLUMN_NAME), New CodeVariableReferenceExpression("SqlDbType." + [Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH))))))
                             If col.IS_NULLABLE AndAlso col.CLRType IsNot GetType(Boolean) Then
                                 iff = New CodeConditionStatement
                                 With iff
@@ -311,7 +311,7 @@ Public NotInheritable Class SQLCeTableWrapper
                         .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_param"), _
                                 New CodeObjectCreateExpression("SqlCeParameter", _
                                     New CodePrimitiveExpression("@" + col.COLUMN_NAME), _
-                                    New CodeVariableReferenceExpression("SqlDbType." + CStr([Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH)))))))
+                                    New CodeVariableReferenceExpression("SqlDbType." + [Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH))))))
 
 
                         .Add(New CodeAssignStatement(New CodePropertyReferenceExpression _
@@ -354,7 +354,7 @@ Public NotInheritable Class SQLCeTableWrapper
                     If col.IS_IDENTITY = False Then
                         If Me.CommonProperty.HiddenColumnNames Is Nothing OrElse (Me.CommonProperty.HiddenColumnNames Is Nothing = False And Array.IndexOf(Me.CommonProperty.HiddenColumnNames, col.COLUMN_NAME) = -1) Then
                             .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_param"), _
-                               New CodeObjectCreateExpression("SqlCeParameter", New CodePrimitiveExpression("@" + col.COLUMN_NAME), New CodeVariableReferenceExpression("SqlDbType." + CStr([Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH)))))))
+                               New CodeObjectCreateExpression("SqlCeParameter", New CodePrimitiveExpression("@" + col.COLUMN_NAME), New CodeVariableReferenceExpression("SqlDbType." + [Enum].GetName(GetType(System.Data.SqlDbType), ConvertUtil.ToSqlDbType4SQLCe(col.SqlDBType, col.MAXIMUM_LENGTH))))))
                             If col.IS_NULLABLE AndAlso col.CLRType IsNot GetType(Guid) AndAlso col.CLRType IsNot GetType(Boolean) Then
                                 iff = New CodeConditionStatement
                                 With iff

@@ -49,7 +49,7 @@ Public Class SQLClientTableWrapper
         '*******************************
         For Each col In columns
             'manufacturing field name in our class' by adding m+nameOfTheColumn (quy uoc ten bien PRIVATE, vi du: m_sName)
-            internalName = "m_" & (CType(col.CLRType, System.Reflection.MemberInfo)).Name.ToLower.Substring(0, 1)
+            internalName = "m_" & col.CLRType.Name.ToLower.Substring(0, 1)
             class_definition.Members.Add(FieldVariable(internalName + col.COLUMN_NAME, col.CLRType, MemberAttributes.Private))
             class_definition.Members.Add(SimpleProperty(col.COLUMN_NAME, internalName + col.COLUMN_NAME, col.CLRType))
         Next
@@ -66,7 +66,7 @@ Public Class SQLClientTableWrapper
             .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("m_sConnectionString"), New CodePrimitiveExpression(Me.CommonProperty.ConnectionString)))
             For Each col In columns
                 'manufacturing field name in our class' by adding m+nameOfTheColumn (quy uoc ten bien PRIVATE, vi du: m_sName)
-                internalName = "m_" & (CType(col.CLRType, System.Reflection.MemberInfo)).Name.ToLower.Substring(0, 1)
+                internalName = "m_" & col.CLRType.Name.ToLower.Substring(0, 1)
 
                 If col.CLRType IsNot GetType(Guid) Then
                     If col.CLRType Is GetType(Byte()) Then

@@ -2063,14 +2063,14 @@ Public NotInheritable Class WebFormWrapper
 
 
     ''' <summary>
-    ''' The order matters. ToWebCotrol renames the controls and sets their web control type
+    ''' The order matters. ToWebControl renames the controls and sets their web control type
     ''' names, and both the markup and the code-behind read those names. If either builder ran
     ''' first, it would write the designer names, and the ids in the .aspx would not match the
     ''' fields in the class.
     ''' </summary>
     Public Sub CreateWebForm()
 
-        ToWebCotrol()
+        ToWebControl()
         BuildASPXfile()
         BuildCodeBehind()
 
@@ -2079,7 +2079,7 @@ Public NotInheritable Class WebFormWrapper
     ''' <summary>
     ''' Fields are protected so the page class compiled from the .aspx, which derives from this
     ''' class, can assign the control with the matching id to each one. The field type is the
-    ''' WebControl name set by ToWebCotrol.
+    ''' WebControl name set by ToWebControl.
     ''' </summary>
     Private Sub GenerateFields(ByRef typeDeclaration As CodeTypeDeclaration)
         Dim codeField As CodeMemberField
@@ -2759,7 +2759,6 @@ Public NotInheritable Class WebFormWrapper
 
         'Define DOM scope
         Dim provider As CodeDomProvider = Nothing
-        Dim options As CodeGeneratorOptions
 
         'create namespace
         Dim ns As CodeNamespace = New CodeNamespace("Sample")
@@ -2942,7 +2941,7 @@ Public NotInheritable Class WebFormWrapper
     ''' Forms class and the web control class having the same name, as TextBox, Label, Button
     ''' and CheckBox do.
     ''' </summary>
-    Private Sub ToWebCotrol()
+    Private Sub ToWebControl()
 
         Dim cw As ControlWrapper
 

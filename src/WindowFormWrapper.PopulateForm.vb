@@ -18,8 +18,6 @@ Partial Public NotInheritable Class WindowFormWrapper
             Dim statement As CodeDom.CodeStatement
             Dim cts As CodeDom.CodeConditionStatement
             Dim ctsc As CodeDom.CodeStatementCollection
-            Dim expressions() As CodeDom.CodeExpression
-            Dim controls() As CodeDom.CodeExpression
             Dim ifsc As CodeDom.CodeStatementCollection
             Dim icts As CodeDom.CodeConditionStatement
             Dim ictsc As CodeDom.CodeStatementCollection

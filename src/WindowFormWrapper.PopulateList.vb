@@ -56,7 +56,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                 .Statements.Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_dataColumn"), New CodeArrayIndexerExpression(New CodePropertyReferenceExpression(New CodeArrayIndexerExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("ds"), "Tables"), New CodePrimitiveExpression(0)), "Columns"), New CodeVariableReferenceExpression("i"))))
 
                 'Me.lvwData.Columns.Add(obj_Column.ColumnName, 100, 0)
-                .Statements.Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("lvwData"), "Columns"), "Add"), New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("obj_dataColumn"), "ColumnName"), New CodePrimitiveExpression(100), New CodeVariableReferenceExpression(CStr(0))))
+                .Statements.Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("lvwData"), "Columns"), "Add"), New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("obj_dataColumn"), "ColumnName"), New CodePrimitiveExpression(100), New CodeVariableReferenceExpression("0")))
 
             End With
             ' The header loop must come before the row loop, so every column exists before any
