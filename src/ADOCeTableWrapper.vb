@@ -96,34 +96,34 @@ Public NotInheritable Class ADOCeTableWrapper
     End Function
 
     Private Sub GenerateFile(ByVal obj_Namespaces As CodeNamespace)
-        Dim guaCodeFile As String, transform As ICodeGenerator
+        Dim strCodeFile As String, generator As ICodeGenerator
         If Me.CommonProperty.Language = EnumLanguage.VBDotNet Then
             Dim codeProv As Microsoft.VisualBasic.VBCodeProvider = New Microsoft.VisualBasic.VBCodeProvider()
-            transform = codeProv.CreateGenerator()
+            generator = codeProv.CreateGenerator()
             If codeProv.FileExtension.StartsWith(".") Then
-                guaCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & codeProv.FileExtension
+                strCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & codeProv.FileExtension
             Else
-                guaCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & codeProv.FileExtension
+                strCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & codeProv.FileExtension
             End If
-            Dim guaFile As IndentedTextWriter = New IndentedTextWriter((New StreamWriter(guaCodeFile, False)), "    ")
+            Dim codeWriter As IndentedTextWriter = New IndentedTextWriter((New StreamWriter(strCodeFile, False)), "    ")
             Try
-                transform.GenerateCodeFromNamespace(obj_Namespaces, guaFile, New CodeGeneratorOptions)
+                generator.GenerateCodeFromNamespace(obj_Namespaces, codeWriter, New CodeGeneratorOptions)
             Finally
-                guaFile.Close()
+                codeWriter.Close()
             End Try
         Else
             Dim codeProv As Microsoft.CSharp.CSharpCodeProvider = New Microsoft.CSharp.CSharpCodeProvider()
-            transform = codeProv.CreateGenerator()
+            generator = codeProv.CreateGenerator()
             If codeProv.FileExtension.StartsWith(".") Then
-                guaCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & codeProv.FileExtension
+                strCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & codeProv.FileExtension
             Else
-                guaCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & codeProv.FileExtension
+                strCodeFile = Me.CommonProperty.Path & "\" & Me.CommonProperty.DALClassName & "." & codeProv.FileExtension
             End If
-            Dim guaFile As IndentedTextWriter = New IndentedTextWriter((New StreamWriter(guaCodeFile, False)), "    ")
+            Dim codeWriter As IndentedTextWriter = New IndentedTextWriter((New StreamWriter(strCodeFile, False)), "    ")
             Try
-                transform.GenerateCodeFromNamespace(obj_Namespaces, guaFile, New CodeGeneratorOptions)
+                generator.GenerateCodeFromNamespace(obj_Namespaces, codeWriter, New CodeGeneratorOptions)
             Finally
-                guaFile.Close()
+                codeWriter.Close()
             End Try
         End If
     End Sub

@@ -97,9 +97,9 @@ Partial Public NotInheritable Class SmartClientWrapper
                 GetType(Integer), "j"))
 
             ' add column, set column header
-            Dim _CodeIterationStatement1 As New CodeIterationStatement
+            Dim codeInside_For_Column As New CodeIterationStatement
 
-            With _CodeIterationStatement1
+            With codeInside_For_Column
                 .InitStatement = New CodeAssignStatement( _
                     New CodeVariableReferenceExpression("i"), _
                     New CodePrimitiveExpression(0))
@@ -149,12 +149,12 @@ Partial Public NotInheritable Class SmartClientWrapper
                     New CodeExpression() {New CodePropertyReferenceExpression( _
                 New CodeVariableReferenceExpression("obj_dataColumn"), _
             "ColumnName"), _
-        New CodePrimitiveExpression(CType(100, Integer)), _
-            New CodeVariableReferenceExpression(CStr(0))}))
+        New CodePrimitiveExpression(100), _
+            New CodeVariableReferenceExpression("0")}))
 
             End With
 
-            .Statements.Add(_CodeIterationStatement1)
+            .Statements.Add(codeInside_For_Column)
 
             ' Only Items.Clear is guarded, and the catch clause is empty, so a failure there is
             ' swallowed and loading continues.
@@ -182,9 +182,9 @@ Partial Public NotInheritable Class SmartClientWrapper
             .Statements.Add( _
                 _CodeTryCatchFinallyStatement)
 
-            Dim _CodeIterationStatement2 As New CodeIterationStatement
+            Dim codeInside_For_Rows As New CodeIterationStatement
 
-            With _CodeIterationStatement2
+            With codeInside_For_Rows
                 .InitStatement = New CodeAssignStatement( _
                     New CodeVariableReferenceExpression("i"), _
                     New CodePrimitiveExpression(0))
@@ -213,9 +213,9 @@ Partial Public NotInheritable Class SmartClientWrapper
                     GetType(System.Windows.Forms.ListViewItem), "obj_ListviewItem", _
                     New CodeObjectCreateExpression(GetType(System.Windows.Forms.ListViewItem))))
 
-                Dim _CodeIterationStatement3 As New CodeIterationStatement
+                Dim codeInside_For_DataColumn As New CodeIterationStatement
 
-                With _CodeIterationStatement3
+                With codeInside_For_DataColumn
                     .InitStatement = New CodeAssignStatement( _
                         New CodeVariableReferenceExpression("j"), _
                         New CodePrimitiveExpression(0))
@@ -274,7 +274,7 @@ Partial Public NotInheritable Class SmartClientWrapper
 
                 End With
 
-                .Statements.Add(_CodeIterationStatement3)
+                .Statements.Add(codeInside_For_DataColumn)
 
                 ' The item is added only after all its columns are filled.
                 .Statements.Add( _
@@ -287,16 +287,16 @@ Partial Public NotInheritable Class SmartClientWrapper
 
             End With
 
-            .Statements.Add(_CodeIterationStatement2)
+            .Statements.Add(codeInside_For_Rows)
 
-            Dim _Visible As Integer
+            Dim hideColumn As Integer
 
             ' This runs at generation time and emits one width-0 assignment per entry in
             ' HideColumns. An empty list emits nothing. CStr prints the index as written, so 3
             ' becomes lvwData.Columns(3). An index at or above the column count fails in the
             ' generated code at run time. The assignments follow the header loop, so they act on
             ' the freshly added columns.
-            For Each _Visible In Me.CommonProperty.HideColumns
+            For Each hideColumn In Me.CommonProperty.HideColumns
                 .Statements.Add( _
                     New CodeAssignStatement( _
                     New CodePropertyReferenceExpression( _
@@ -304,7 +304,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                     New CodePropertyReferenceExpression( _
                     New CodeVariableReferenceExpression("lvwData"), "Columns"), _
                     New CodeExpression() { _
-                        New CodeVariableReferenceExpression(CStr(_Visible))}), _
+                        New CodeVariableReferenceExpression(CStr(hideColumn))}), _
                     "Width"), New CodePrimitiveExpression(0)))
             Next
 

@@ -20,8 +20,8 @@ Partial Public NotInheritable Class SmartClientWrapper
     ''' form.
     ''' </summary>
     Private Function method_cancel() As System.CodeDom.CodeMemberMethod
-        Dim metot_cancel As New CodeMemberMethod
-        With metot_cancel
+        Dim cancelMethod As New CodeMemberMethod
+        With cancelMethod
             .Name = "btnCancel_Click"
             .Parameters.Add(New CodeParameterDeclarationExpression(GetType(System.Object), "sender"))
             .Parameters.Add(New CodeParameterDeclarationExpression(GetType(System.EventArgs), "e"))
@@ -39,7 +39,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                 .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeThisReferenceExpression(), "RefreshForm")))
             End With
         End With
-        Return metot_cancel
+        Return cancelMethod
     End Function
 
     ''' <summary>
@@ -47,9 +47,9 @@ Partial Public NotInheritable Class SmartClientWrapper
     ''' other controls, then reopens non-Guid primary key controls for input.
     ''' </summary>
     Private Function method_refresh() As System.CodeDom.CodeMemberMethod
-        Dim metot_refresh As New CodeMemberMethod
+        Dim refreshMethod As New CodeMemberMethod
         Dim objWrapper As ControlWrapper
-        With metot_refresh
+        With refreshMethod
             .Name = "RefreshForm"
             With .Statements
                 For Each objWrapper In m_colControls
@@ -89,42 +89,42 @@ Partial Public NotInheritable Class SmartClientWrapper
 
             End With
         End With
-        Return metot_refresh
+        Return refreshMethod
     End Function
 
     Private Sub method_ForeignKeys(ByVal windowform As System.CodeDom.CodeTypeDeclaration)
         Dim objWrapper As ControlWrapper
-        Dim metot_doldur As CodeMemberMethod
-        Dim SqlDataType As String
-        Dim CEDataType As String
+        Dim populateMethod As CodeMemberMethod
+        Dim connectionType As String
+        Dim adapterType As String
 
         ' Only these two provider types map to data adapter and connection type names for the
         ' generated code.
         Select Case Me.CommonProperty.ConnectionType
             Case DBWrapper.PROVIDER_TYPE.PROVIDER_OleDb
-                CEDataType = "AdoceDataAdapter"
-                SqlDataType = "AdoceConnection"
+                adapterType = "AdoceDataAdapter"
+                connectionType = "AdoceConnection"
 
             Case DBWrapper.PROVIDER_TYPE.PROVIDER_SQLCLIENT
-                CEDataType = "SqlCeDataAdapter"
-                SqlDataType = "SqlCeConnection"
+                adapterType = "SqlCeDataAdapter"
+                connectionType = "SqlCeConnection"
         End Select
 
         For Each objWrapper In m_colControls
             If Not objWrapper.DBField Is Nothing Then
                 If objWrapper.DBField.FOREIGN_KEY = True Then
-                    metot_doldur = New CodeMemberMethod
-                    With metot_doldur
+                    populateMethod = New CodeMemberMethod
+                    With populateMethod
                         .Attributes = MemberAttributes.Public
                         ' Generates one public Populate_<control name> method per foreign-key
                         ' control. Nothing here calls these methods.
                         .Name = "Populate_" & objWrapper.Control.Name
                         With .Statements
-                            .Add(New CodeVariableDeclarationStatement(CEDataType, "obj_DataAdaptrer"))
+                            .Add(New CodeVariableDeclarationStatement(adapterType, "obj_DataAdaptrer"))
                             .Add(New CodeAssignStatement(New CodeVariableReferenceExpression("obj_DataAdaptrer") _
-                                                        , New CodeObjectCreateExpression(CEDataType _
+                                                        , New CodeObjectCreateExpression(adapterType _
                                                         , New CodePrimitiveExpression(String.Format("select {0},{1} from {2}", CType(objWrapper.Control, System.Windows.Forms.ComboBox).ValueMember, CType(objWrapper.Control, System.Windows.Forms.ComboBox).DisplayMember, objWrapper.DBField.FOREIGN_KEY_TABLE_NAME)) _
-                                                        , New CodeObjectCreateExpression(SqlDataType, New CodePrimitiveExpression(CommonProperty.DataSource)))))
+                                                        , New CodeObjectCreateExpression(connectionType, New CodePrimitiveExpression(CommonProperty.DataSource)))))
                             .Add(New CodeVariableDeclarationStatement(GetType(DataSet), "ds", New CodeObjectCreateExpression("System.Data.DataSet")))
                             .Add(New CodeMethodInvokeExpression(New CodeTypeReferenceExpression("obj_DataAdaptrer"), "Fill", New CodeVariableReferenceExpression("ds")))
                             ' The first table of the filled DataSet is bound before DisplayMember
@@ -135,7 +135,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                             .Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "ValueMember"), New CodePrimitiveExpression(CType(objWrapper.Control, System.Windows.Forms.ComboBox).ValueMember)))
                         End With
                     End With
-                    windowform.Members.Add(metot_doldur)
+                    windowform.Members.Add(populateMethod)
                 End If
             End If
         Next
@@ -172,8 +172,8 @@ Partial Public NotInheritable Class SmartClientWrapper
                                     ' printable keys must keep the text parseable.
                                     .Condition = New CodeBinaryOperatorExpression(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression("Convert"), "ToInt32"), New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("e"), "KeyChar")), CodeBinaryOperatorType.GreaterThan, New CodePrimitiveExpression(27))
 
-                                    Dim tryke As New CodeTryCatchFinallyStatement
-                                    With tryke.TryStatements
+                                    Dim tryParse As New CodeTryCatchFinallyStatement
+                                    With tryParse.TryStatements
                                         ' The candidate text is the current text with the key
                                         ' appended at the end. For an Int32 box holding "12",
                                         ' pressing "a" makes Parse("12a") throw, and the catch
@@ -181,20 +181,20 @@ Partial Public NotInheritable Class SmartClientWrapper
                                         .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression(objWrapper.DBField.CLRType), "Parse"), New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression(GetType(String)), "Concat"), New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "Text"), New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("e"), "KeyChar"))))
 
                                     End With
-                                    Dim catchke As CodeCatchClause
+                                    Dim catchParse As CodeCatchClause
 
                                     ' Visual Basic output gets a catch declaring ex As
                                     ' System.Exception; every other language gets a catch with no
                                     ' variable, which also catches everything.
                                     If _
-                            Me.CommonProperty.Language = EnumLanguage.VBDotNet Then catchke = _
-                                New CodeCatchClause("ex", New CodeTypeReference("System.Exception")) Else catchke = _
+                            Me.CommonProperty.Language = EnumLanguage.VBDotNet Then catchParse = _
+                                New CodeCatchClause("ex", New CodeTypeReference("System.Exception")) Else catchParse = _
                                 New CodeCatchClause()
 
-                                    catchke.Statements.Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("e"), "Handled"), New CodePrimitiveExpression(True)))
+                                    catchParse.Statements.Add(New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("e"), "Handled"), New CodePrimitiveExpression(True)))
 
-                                    tryke.CatchClauses.Add(catchke)
-                                    .TrueStatements.Add(tryke)
+                                    tryParse.CatchClauses.Add(catchParse)
+                                    .TrueStatements.Add(tryParse)
                                 End With
                                 .Statements.Add(ifEscape)
                             End With
@@ -213,8 +213,8 @@ Partial Public NotInheritable Class SmartClientWrapper
     Private Function method_isvalidform() As System.CodeDom.CodeMemberMethod
         Dim validationerror As New CodeMemberMethod
         Dim objWrapper As ControlWrapper
-        Dim tryke As CodeTryCatchFinallyStatement
-        Dim catchke As CodeCatchClause
+        Dim tryParse As CodeTryCatchFinallyStatement
+        Dim catchParse As CodeCatchClause
         Dim ifEscape As CodeConditionStatement
         Dim sType As String
         With validationerror
@@ -272,25 +272,25 @@ Partial Public NotInheritable Class SmartClientWrapper
                                 .Condition = New CodeBinaryOperatorExpression(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "Text"), _
                                                                           CodeBinaryOperatorType.IdentityInequality, New CodePrimitiveExpression(""))
 
-                                tryke = New CodeTryCatchFinallyStatement
-                                With tryke.TryStatements
+                                tryParse = New CodeTryCatchFinallyStatement
+                                With tryParse.TryStatements
                                     .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression(objWrapper.DBField.CLRType), "Parse"), New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "Text")))
 
                                 End With
                                 If _
-                           Me.CommonProperty.Language = EnumLanguage.VBDotNet Then catchke = _
-                                               New CodeCatchClause("ex", New CodeTypeReference("System.Exception")) Else catchke = _
+                           Me.CommonProperty.Language = EnumLanguage.VBDotNet Then catchParse = _
+                                               New CodeCatchClause("ex", New CodeTypeReference("System.Exception")) Else catchParse = _
                                                New CodeCatchClause()
 
 
-                                With catchke.Statements
+                                With catchParse.Statements
                                     .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeTypeReferenceExpression(GetType(MessageBox)), "Show" _
                                                                                         ), New CodePrimitiveExpression("Please enter a valid value for " + objWrapper.DBField.COLUMN_NAME.ToLower + " .")))
                                     .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression(New CodeVariableReferenceExpression(objWrapper.Control.Name), "Focus")))
                                     .Add(New CodeMethodReturnStatement(New CodePrimitiveExpression(False)))
                                 End With
-                                tryke.CatchClauses.Add(catchke)
-                                .TrueStatements.Add(tryke)
+                                tryParse.CatchClauses.Add(catchParse)
+                                .TrueStatements.Add(tryParse)
                             End With
                             .Add(ifEscape)
                         End If

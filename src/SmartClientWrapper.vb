@@ -46,7 +46,7 @@ Partial Public NotInheritable Class SmartClientWrapper
         'This function provide Size & Location of all the Control on the Form.
 
         Me.CommonProperty.FormSize = New Size(246, 0)
-        Dim intTextHeight As Integer = 100
+        Dim intListHeight As Integer = 100
         Dim pointForNextControl As New Point(5, 5)
         Dim bButtonsFirstCome As Boolean = False
         Dim ctr As ControlWrapper
@@ -72,10 +72,10 @@ Partial Public NotInheritable Class SmartClientWrapper
                     ' The first button starts a new row no higher than y=80, so its bottom
                     ' edge is not above the 100-pixel list. With fields ending at y=30 it goes
                     ' to 80; ending at y=55 it goes to 85.
-                    If intTextHeight - 20 < pointForNextControl.Y + 30 Then
+                    If intListHeight - 20 < pointForNextControl.Y + 30 Then
                         pointForNextControl.Y += 30
                     Else
-                        pointForNextControl.Y = intTextHeight - 20
+                        pointForNextControl.Y = intListHeight - 20
                     End If
                 End If
                 ctr.Control.Size = New Size(50, 20)
@@ -91,13 +91,13 @@ Partial Public NotInheritable Class SmartClientWrapper
         ' The branch turns on whether the fields ended above y=65. Ending at y=50 gives a
         ' 145-high form and a 100-high list. Ending at y=130 gives a 195-high form and a
         ' 150-high list.
-        If intTextHeight > pointForNextControl.Y + 35 Then '+35 is just for some space
-            Me.CommonProperty.FormSize = New System.Drawing.Size(246, intTextHeight + 45)
+        If intListHeight > pointForNextControl.Y + 35 Then '+35 is just for some space
+            Me.CommonProperty.FormSize = New System.Drawing.Size(246, intListHeight + 45)
             For Each ctr In m_colControls
                 If ctr.Control.GetType Is GetType(ListView) Then
                     ' 246 - 30 = 216 wide, which keeps the list clear of the scroll bar at
                     ' x=224.
-                    ctr.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 30, intTextHeight)
+                    ctr.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 30, intListHeight)
                     ctr.Control.Location = New Point(5, 5)
                 ElseIf ctr.Control.GetType Is GetType(TabControl) Then
                     ' The tab control fills the form less a 5-pixel margin on each side, for
@@ -143,8 +143,8 @@ Partial Public NotInheritable Class SmartClientWrapper
         'This function provide Size & Location of all the Control on the Form.
 
         Me.CommonProperty.FormSize = New Size(246, 612)
-        Dim intTextHeight As Integer = 100
-        Dim pointForNextControl As New Point(5, intTextHeight + 15)
+        Dim intListHeight As Integer = 100
+        Dim pointForNextControl As New Point(5, intListHeight + 15)
         Dim bButtonsFirstCome As Boolean = False
         Dim ctr As ControlWrapper
         For Each ctr In m_colControls
@@ -174,7 +174,7 @@ Partial Public NotInheritable Class SmartClientWrapper
                 ctr.Control.Location = pointForNextControl
                 pointForNextControl = LayoutWrapper.NextLocation(pointForNextControl, ctr.Control.Size, Me.CommonProperty.FormSize.Width, 5)
             ElseIf ctr.Control.GetType Is GetType(ListView) Then
-                ctr.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 30, intTextHeight)
+                ctr.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 30, intListHeight)
                 ctr.Control.Location = New Point(5, 5)
             ElseIf ctr.Control.GetType Is GetType(VScrollBar) Then
                 ctr.Control.Size = New Size(12, 264)
@@ -309,13 +309,11 @@ Partial Public NotInheritable Class SmartClientWrapper
             Next
         End With
 
-        Dim cnp As CodeNamespace = cn
-
         ' These helpers add their members to ctd directly rather than returning them.
         method_ForeignKeys(ctd)
         method_KeyPress(ctd)
         method_UnLockControls(ctd)
-        cnp.Types.Add(ctd) 'Add Class in namespace
+        cn.Types.Add(ctd) 'Add Class in namespace
         ' The file is written to Path as FormName plus the extension for the chosen language,
         ' overwriting whatever generated code file is already there.
         CodeDomUtil.Generate(System.IO.Path.Combine(Me.CommonProperty.Path, Me.CommonProperty.FormName & CodeDomUtil.FileExtension(Me.CommonProperty.Language)), Me.CommonProperty.Language, cn)

@@ -38,8 +38,8 @@ Partial Public NotInheritable Class WindowFormWrapper
                     New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("OpenFileDialog1"), _
                     "FilterIndex"), New CodePrimitiveExpression(1)))
 
-                Dim par2 As New CodeConditionStatement
-                With par2
+                Dim ifFileChosen As New CodeConditionStatement
+                With ifFileChosen
                     ' DialogResult.OK is emitted as raw text, not a typed reference. The generated
                     ' file must import System.Windows.Forms for it to resolve. If the dialog is
                     ' cancelled, the current image is left unchanged.
@@ -63,7 +63,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                              New CodeVariableReferenceExpression("BorderStyle.Fixed3D")))
                     End With
                 End With
-                .Add(par2)
+                .Add(ifFileChosen)
             End With
         End With
 
@@ -115,9 +115,9 @@ Partial Public NotInheritable Class WindowFormWrapper
             .Parameters.Add(New CodeParameterDeclarationExpression(GetType(System.Object), "sender"))
             .Parameters.Add(New CodeParameterDeclarationExpression(GetType(System.EventArgs), "e"))
 
-            Dim par2 As New CodeConditionStatement
+            Dim ifItemSelected As New CodeConditionStatement
 
-            With par2
+            With ifItemSelected
                 ' The fields are filled only when at least one list item is selected. The first
                 ' selected item supplies the key values.
                 .Condition = New CodeBinaryOperatorExpression( _
@@ -301,7 +301,7 @@ Partial Public NotInheritable Class WindowFormWrapper
             ' These statements sit outside the selection check. The button states and the lock are
             ' applied even when no list item is selected.
             With .Statements
-                .Add(par2)
+                .Add(ifItemSelected)
 
                 .Add(New CodeAssignStatement( _
                     New CodePropertyReferenceExpression(New CodeVariableReferenceExpression("btnInsert"), "Enabled"), _

@@ -155,20 +155,20 @@ Partial Public NotInheritable Class WindowFormWrapper
 
                     ElseIf conwrap.Control.GetType Is GetType(TextBox) Then
                         '   obj.col = conwrap.control.text
-                        Dim stateNet As String = conwrap.DBField.CLRType.Name
+                        Dim typeName As String = conwrap.DBField.CLRType.Name
                         ' Types are compared by short Name, not full name. A Guid column always
                         ' gets a new Guid and ignores the text box.
-                        If stateNet = GetType(Guid).Name Then
+                        If typeName = GetType(Guid).Name Then
                           
                             .Statements.Add(New CodeAssignStatement(controlchanging, _
                                                             New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                                                        New CodeTypeReferenceExpression("System.Guid"), "NewGuid") _
                                                        , New CodeExpression() {})))
-                        ElseIf stateNet = GetType(String).Name Then
+                        ElseIf typeName = GetType(String).Name Then
                             .Statements.Add(New CodeAssignStatement(controlchanging, _
                                                            New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(conwrap.Control.Name), "Text")))
 
-                        ElseIf stateNet = GetType(DateTime).Name Then
+                        ElseIf typeName = GetType(DateTime).Name Then
                             ' Only DateTime is guarded against an empty text box, so an empty box
                             ' leaves the property at its default.
                             Dim condstatement As New CodeConditionStatement

@@ -46,7 +46,7 @@ Partial Public NotInheritable Class WindowFormWrapper
 
         ' The list is at least this tall; the first button row is aligned to its bottom edge
         ' when the fields end above it.
-        Dim ilisttop As Integer = 150
+        Dim intListHeight As Integer = 150
         Dim pt As Point = New Point(5, 5)
 
         Dim bHasButton As Boolean = False
@@ -76,10 +76,10 @@ Partial Public NotInheritable Class WindowFormWrapper
                         pt.X = 5
                         ' Buttons go at y = 130 (150 - 20), or 30 below the current row if the
                         ' fields already reach that far.
-                        If ilisttop - 20 < pt.Y + 30 Then
+                        If intListHeight - 20 < pt.Y + 30 Then
                             pt.Y = pt.Y + 30
                         Else
-                            pt.Y = ilisttop - 20
+                            pt.Y = intListHeight - 20
                         End If
                     End If
                     mycontrol.Control.Size = New Size(75, 23)
@@ -96,13 +96,13 @@ Partial Public NotInheritable Class WindowFormWrapper
 
         ' Example: if the last row is at y = 100, then 150 > 135, so the form is 195 high and
         ' the list 150. If it is at y = 200, the form is 265 high and the list 220.
-        If ilisttop > pt.Y + 35 Then
-            Me.CommonProperty.FormSize = New Size(450, ilisttop + 45)
+        If intListHeight > pt.Y + 35 Then
+            Me.CommonProperty.FormSize = New Size(450, intListHeight + 45)
             For Each mycontrol In m_colControls
                 If mycontrol.Control.GetType Is GetType(ListView) Then
                     ' The list is 30 narrower than the form, while the tab control is 10
                     ' narrower.
-                    mycontrol.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 30, ilisttop)
+                    mycontrol.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 30, intListHeight)
                     mycontrol.Control.Location = New Point(5, 5)
                 ElseIf mycontrol.Control.GetType Is GetType(TabControl) Then
                     mycontrol.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 10, Me.CommonProperty.FormSize.Height - 10)
@@ -131,9 +131,9 @@ Partial Public NotInheritable Class WindowFormWrapper
     Private Sub ControlSizeLocation_GridOnTop()
 
         CommonProperty.FormSize = New Size(450, 0)
-        Dim ilisttop As Integer = 150
+        Dim intListHeight As Integer = 150
         ' Starts at y = 165, which is 10 below the list's bottom edge (5 + 150).
-        Dim ptStart As Point = New Point(5, ilisttop + 15)
+        Dim ptStart As Point = New Point(5, intListHeight + 15)
 
         Dim bHasButton As Boolean = False
         Dim mycontrol As ControlWrapper
@@ -170,7 +170,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                     ptStart = LayoutWrapper.NextLocation(ptStart, mycontrol.Control.Size, Me.CommonProperty.FormSize.Width, 5)
                 Case GetType(ListView)
                     ' Width is 440, because FormSize.Width was set to 450 before the loop.
-                    mycontrol.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 10, ilisttop)
+                    mycontrol.Control.Size = New Size(Me.CommonProperty.FormSize.Width - 10, intListHeight)
                     mycontrol.Control.Location = New Point(5, 5)
             End Select
 
