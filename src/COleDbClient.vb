@@ -77,9 +77,9 @@ Public NotInheritable Class COleDbClient
                 ' numeric precision. Every other code gets 0. The separate length, precision and
                 ' scale fields below are filled on their own.
                 Select Case .DATA_TYPE
-                    Case 130, 11
+                    Case OleDbType.WChar, OleDbType.Boolean
                         .MAXIMUM_LENGTH = Integer.Parse(dt_cols.Rows(i).Item("CHARACTER_MAXIMUM_LENGTH").ToString())
-                    Case 2, 3, 6
+                    Case OleDbType.SmallInt, OleDbType.Integer, OleDbType.Currency
                         .MAXIMUM_LENGTH = Integer.Parse(dt_cols.Rows(i).Item("NUMERIC_PRECISION").ToString())
                     Case Else
                         .MAXIMUM_LENGTH = 0
@@ -154,27 +154,27 @@ Public NotInheritable Class COleDbClient
     ''' </summary>
     Private Function GetOleDbType(ByVal datatype As Integer) As OleDbType
         Select Case datatype
-            Case 2
+            Case OleDbType.SmallInt
                 Return OleDbType.SmallInt ' //2 'DBTYPE_I2
-            Case 3
+            Case OleDbType.Integer
                 Return OleDbType.Integer ' //3 'DBTYPE_I4
-            Case 4
+            Case OleDbType.Single
                 Return OleDbType.Single '//4 'DBTYPE_R4
-            Case 5
+            Case OleDbType.Double
                 Return OleDbType.Double '//5 'DBTYPE_R8
-            Case 6
+            Case OleDbType.Currency
                 Return OleDbType.Currency '  //6 'DBTYPE_CY
-            Case 131
+            Case OleDbType.Numeric
                 Return OleDbType.Decimal '  //14 'DBTYPE_DECIMAL
-            Case 17
+            Case OleDbType.UnsignedTinyInt
                 Return OleDbType.UnsignedTinyInt ' //17 'DBTYPE_UI1
-            Case 7
+            Case OleDbType.Date
                 Return OleDbType.DBTimeStamp '//135 'DBTYPE_DBTIMESTAMP
-            Case 130
+            Case OleDbType.WChar
                 Return OleDbType.VarChar '//200 'DBTYPE_STR
-            Case 128
+            Case OleDbType.Binary
                 Return OleDbType.Binary  '//128 'DBTYPE_BYTES
-            Case 11
+            Case OleDbType.Boolean
                 Return OleDbType.Boolean '  //11 'DBTYPE_BOOL
         End Select
 
