@@ -20,9 +20,9 @@ Public Class OleDbClientTableWrapper
     End Property
 
     Public Sub GenerateTableWrapper()
-        Dim obj_DBWrapperGenerator As New COleDbClient()
-        obj_DBWrapperGenerator.ConnectionString = Me.CommonProperty.ConnectionString
-        Dim obj_Columns() As ColumnInfo = obj_DBWrapperGenerator.GetColumns(Me.CommonProperty.TableName)
+        Dim obj_OleDbClient As New COleDbClient()
+        obj_OleDbClient.ConnectionString = Me.CommonProperty.ConnectionString
+        Dim obj_Columns() As ColumnInfo = obj_OleDbClient.GetColumns(Me.CommonProperty.TableName)
 
         Dim obj_Namespaces As New CodeNamespace("Sample")
 

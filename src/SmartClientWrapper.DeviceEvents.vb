@@ -108,8 +108,8 @@ Partial Public NotInheritable Class SmartClientWrapper
 
 
 				'If Statement : the dialog returns OK
-				Dim ifstatmentonesave As New CodeConditionStatement
-				With ifstatmentonesave
+				Dim ifFileChosen As New CodeConditionStatement
+				With ifFileChosen
 					' DialogResult.OK is written out as a bare name, so the generated file must be
 					' able to resolve it through its own imports. PictureBoxSizeMode below works
 					' the same way.
@@ -126,7 +126,7 @@ Partial Public NotInheritable Class SmartClientWrapper
 					End With
 				End With
 
-				.Add(ifstatmentonesave)
+				.Add(ifFileChosen)
 			End With
 		End With
 

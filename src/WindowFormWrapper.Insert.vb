@@ -52,7 +52,7 @@ Partial Public NotInheritable Class WindowFormWrapper
             .Parameters.Add(New CodeParameterDeclarationExpression(GetType(Object), "sender"))
             .Parameters.Add(New CodeParameterDeclarationExpression(GetType(EventArgs), "e"))
             ' The name of the generated local, e.g. DALClassName "Customer" gives "obj_Customer".
-            Dim m_obj_name As String = "obj_" & CommonProperty.DALClassName
+            Dim obj_name As String = "obj_" & CommonProperty.DALClassName
             
             ' When IsValidForm returns False, the handler returns before any object is created.
             .Statements.Add(New CodeConditionStatement(New CodeBinaryOperatorExpression(New CodeMethodInvokeExpression( _
@@ -61,7 +61,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                                                     New CodeMethodReturnStatement))
 
             constrexprtmp = New CodeObjectCreateExpression(New CodeTypeReference(CommonProperty.DALClassName))
-            variabletmp = New CodeVariableDeclarationStatement(CommonProperty.DALClassName, m_obj_name, constrexprtmp)
+            variabletmp = New CodeVariableDeclarationStatement(CommonProperty.DALClassName, obj_name, constrexprtmp)
             .Statements.Add(variabletmp)
             trycatchtmp = New CodeTryCatchFinallyStatement()
             For Each conwrap As ControlWrapper In m_colControls
@@ -70,7 +70,7 @@ Partial Public NotInheritable Class WindowFormWrapper
                 ' identity columns. In VB an empty string equals Nothing, so an empty column name
                 ' is skipped as well.
                 If Not conwrap.DBField Is Nothing AndAlso Not conwrap.DBField.COLUMN_NAME = Nothing AndAlso Not conwrap.DBField.IS_IDENTITY Then
-                    Dim controlchanging As New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(m_obj_name), _
+                    Dim controlchanging As New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(obj_name), _
                     conwrap.DBField.COLUMN_NAME)
                     ' The type must match exactly, so a subclass of PictureBox, CheckBox, ComboBox
                     ' or TextBox matches no branch and gets no assignment.
@@ -209,7 +209,7 @@ Partial Public NotInheritable Class WindowFormWrapper
             ' refresh and button resets are skipped and only the message is shown.
             With trycatchtmp.TryStatements
                 .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
-                               New CodeVariableReferenceExpression(m_obj_name), "Insert"), _
+                               New CodeVariableReferenceExpression(obj_name), "Insert"), _
                                New CodeExpression() {}))
                 .Add(New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                               New CodeThisReferenceExpression(), "PopulateList"), _
@@ -247,7 +247,7 @@ Partial Public NotInheritable Class WindowFormWrapper
 
             ' The finally block clears the data object whether the insert succeeded or failed.
             trycatchtmp.FinallyStatements.Add(New CodeAssignStatement( _
-                      New CodeVariableReferenceExpression(m_obj_name), _
+                      New CodeVariableReferenceExpression(obj_name), _
                       New CodePrimitiveExpression(Nothing)))
 
             .Statements.Add(trycatchtmp)
