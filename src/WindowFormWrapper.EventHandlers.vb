@@ -257,17 +257,20 @@ Partial Public NotInheritable Class WindowFormWrapper
                                 .Add(assignStat)
                             End If
                         ElseIf ctrl.Control.GetType Is GetType(PictureBox) Then
-                            ' The column value is cast straight to a byte array and wrapped in a
-                            ' MemoryStream. The column must hold image bytes, because there is no
-                            ' branch for a null value.
-                            .Add(New CodeAssignStatement( _
+                            ' A null value clears the picture; otherwise the column value is cast
+                            ' to a byte array and wrapped in a MemoryStream.
+                            .Add(New CodeConditionStatement(New CodeBinaryOperatorExpression( _
+                            New CodeArrayIndexerExpression(New CodeVariableReferenceExpression("dr"), New CodePrimitiveExpression(ctrl.DBField.ORDINAL_POSITION - 1)), _
+                            CodeBinaryOperatorType.IdentityEquality, New CodePropertyReferenceExpression(New CodeTypeReferenceExpression(GetType(System.DBNull)), "Value")), _
+                            New CodeStatement() {New CodeAssignStatement(New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(ctrl.Control.Name), "Image"), New CodePrimitiveExpression(Nothing))}, _
+                            New CodeStatement() {New CodeAssignStatement( _
                             New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(ctrl.Control.Name), _
                             "Image"), New CodeMethodInvokeExpression(New CodeMethodReferenceExpression( _
                             New CodeTypeReferenceExpression(GetType(System.Drawing.Image)), "FromStream"), _
                             New CodeObjectCreateExpression(GetType(System.IO.MemoryStream), _
                             New CodeCastExpression(GetType(Byte()), _
                             New CodeArrayIndexerExpression(New CodeVariableReferenceExpression("dr"), _
-                            New CodePrimitiveExpression(ctrl.DBField.ORDINAL_POSITION - 1)))))))
+                            New CodePrimitiveExpression(ctrl.DBField.ORDINAL_POSITION - 1))))))}))
                         Else
                             .Add(New CodeAssignStatement( _
                             New CodePropertyReferenceExpression(New CodeVariableReferenceExpression(ctrl.Control.Name), _

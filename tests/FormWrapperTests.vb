@@ -98,7 +98,8 @@ Public Class FormWrapperTests
 
     ''' <summary>
     ''' Photos has a required Picture and a nullable Thumbnail: each picture box keeps its own
-    ''' stream, file and array, saves only the bytes written, and only Picture is required.
+    ''' stream, file and array, saves only the bytes written, and only Picture is required; the
+    ''' window form clears a picture whose value is null.
     ''' </summary>
     <Fact>
     Public Sub TwoPictureBoxes_WindowAndWebFormsCompile_EachImageIsSavedOnItsOwn()
@@ -112,6 +113,7 @@ Public Class FormWrapperTests
             Assert.Contains("Please select an image for picture", Method(code, "IsValidForm"))
             Assert.DoesNotContain("thumbnail", Method(code, "IsValidForm"))
             If outputType = EnumOutputForm.WindowForm Then
+                Assert.Contains("if ((dr[3] == System.DBNull.Value)) {", Method(code, "PopulateForm"))
                 Assert.Equal("", StandInFixture.CompileCSharp("-r:System.Data.dll -r:System.Drawing.dll -r:System.Windows.Forms.dll", IO.Path.Combine(formPath, "ProductsData.cs"), IO.Path.Combine(formPath, "ProductsForm.cs")))
             Else
                 Assert.Contains("btnPicture.Size = new System.Drawing.Size(20, 20);", code)
